@@ -24,4 +24,18 @@ Public Class HasilDx
             Return Negara
         End Get
     End Property
+
+    ''' <summary>True bila penyedia online (bukan hanya prefix) menemukan callsign.</summary>
+    Public ReadOnly Property DitemukanInternet As Boolean
+        Get
+            Return Ditemukan AndAlso Sumber <> "" AndAlso Sumber <> "prefix"
+        End Get
+    End Property
+
+    ''' <summary>Teks wilayah untuk kotak PROVINSI.</summary>
+    Public ReadOnly Property Provinsi As String
+        Get
+            Return Wilayah
+        End Get
+    End Property
 End Class

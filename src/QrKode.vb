@@ -338,7 +338,7 @@ Public Module QrKode
         For arah As Integer = 0 To 1
             For i As Integer = 0 To n - 1
                 Dim deret As Integer = 1
-                Dim sb As New Text.StringBuilder()
+                Dim sb As New StringBuilder()
                 For j As Integer = 0 To n - 1
                     Dim hit As Boolean = If(arah = 0, m(i, j), m(j, i))
                     sb.Append(If(hit, "1"c, "0"c))
