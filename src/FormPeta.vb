@@ -23,6 +23,82 @@ Partial Public Class FormPeta
     Private btnLabel As Button
     Private lblInfo As Label
 
+    Public Sub New(daftar As List(Of QsoPeta), namaKegiatan As String, stasiun As String, gridSaya As String, footerApp As String)
+        Me.namaKegiatan = If(namaKegiatan, "")
+        Me.stasiun = If(stasiun, "").Trim().ToUpper()
+        Me.gridSaya = If(gridSaya, "").Trim().ToUpper()
+        Text = "Peta QSO - " & Me.namaKegiatan
+        ClientSize = New Size(1100, 700)
+        MinimumSize = New Size(760, 480)
+        StartPosition = FormStartPosition.CenterParent
+        KeyPreview = True
+        IkonSyrenix.Pasang(Me)
+
+        kanvas = New PetaKanvas()
+        Dim la, lo As Double
+        If PetaGeo.GridKeLL(Me.gridSaya, la, lo) Then
+            kanvas.HomePerkiraan = False
+        ElseIf Not PetaGeo.PrefixKeLL(Me.stasiun, la, lo) Then
+            la = kanvas.HomeLat : lo = kanvas.HomeLon
+        End If
+        kanvas.HomeLat = la : kanvas.HomeLon = lo
+
+        ' QSO ditempatkan dari grid; tanpa grid diperkirakan dari prefix; selain itu dilewati.
+        semua = New List(Of QsoPeta)()
+        For Each q In If(daftar, New List(Of QsoPeta)())
+            Dim lat, lon As Double
+            If PetaGeo.GridKeLL(q.Grid, lat, lon) Then
+                q.Perkiraan = False
+            ElseIf PetaGeo.PrefixKeLL(q.Callsign, lat, lon) Then
+                q.Perkiraan = True
+            Else
+                Continue For
+            End If
+            q.Lat = lat : q.Lon = lon
+            q.Km = PetaGeo.JarakKm(la, lo, lat, lon)
+            q.Arah = PetaGeo.Arah(la, lo, lat, lon)
+            q.Warna = PetaGeo.WarnaBand(q.Band)
+            semua.Add(q)
+        Next
+        kanvas.BandLegenda = semua.Select(Function(q) q.Band).Where(Function(b) b <> "").Distinct().
+            OrderBy(Function(b) PetaGeo.UrutBand(b)).ToList()
+        kanvas.Judul = "Peta QSO " & Me.namaKegiatan
+        kanvas.InfoStasiun = Me.stasiun & If(Me.gridSaya <> "", " · " & Me.gridSaya, "")
+        kanvas.FooterApp = If(footerApp, "")
+
+        pnlBawah = New Panel()
+        cboRentang = New ComboBox()
+        cboBand = New ComboBox()
+        btnLabel = New Button()
+        lblInfo = New Label()
+        If AturForm IsNot Nothing Then AturForm(Me)
+        SusunTampilan()
+        Saring(False)
+    End Sub
+
+    ''' <summary>
+    ''' Tampilkan QSO sesuai rentang waktu (UTC) dan band terpilih. Dengan True tampilan
+    ''' dipaskan ulang dan replay diputar.
+    ''' </summary>
+    Private Sub Saring(putarUlang As Boolean)
+        Dim hariIni = Date.UtcNow.Date
+        Dim dari As String = ""
+        Select Case cboRentang.SelectedIndex
+            Case 1 : dari = hariIni.ToString("yyyyMMdd")
+            Case 2 : dari = hariIni.AddDays(-6).ToString("yyyyMMdd")
+            Case 3 : dari = hariIni.ToString("yyyyMM") & "01"
+        End Select
+        Dim band As String = If(cboBand.SelectedIndex > 0, CStr(cboBand.SelectedItem), "")
+        kanvas.Items = semua.Where(Function(q) String.CompareOrdinal(q.Tanggal, dari) >= 0 AndAlso
+                                                   (band = "" OrElse q.Band = band)).ToList()
+        If putarUlang Then
+            kanvas.PasSemua()
+            kanvas.Replay()
+        Else
+            kanvas.BerhentiAnimasi()
+        End If
+    End Sub
+
     ' Pembantu: susun properti tombol (teks, ukuran, margin, huruf, warna).
     Private Sub Tombol(b As Button, teks As String, lebar As Integer, Optional utama As Boolean = False)
         b.Text = teks

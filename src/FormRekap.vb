@@ -80,7 +80,7 @@ Public Class FormRekap
         Me.Font = New Font("Segoe UI", 9.75!)
         Me.BackColor = Latar
         Me.DoubleBuffered = True
-        IkonWdl.Pasang(Me)
+        IkonSyrenix.Pasang(Me)
 
         SusunTampilan()
         MuatData()

@@ -1,0 +1,3 @@
+Friend Module PetaDataDunia
+    Public ReadOnly Data As String() = {}
+End Module

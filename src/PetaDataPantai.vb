@@ -1,0 +1,3 @@
+Friend Module PetaDataPantai
+    Public ReadOnly Data As String() = {}
+End Module
