@@ -70,7 +70,6 @@ Partial Public Class FormPeta
         cboRentang = New ComboBox()
         cboBand = New ComboBox()
         btnLabel = New Button()
-        lblInfo = New Label()
         If AturForm IsNot Nothing Then AturForm(Me)
         SusunTampilan()
         Saring(False)

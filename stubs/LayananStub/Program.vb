@@ -104,6 +104,10 @@ Module Program
         Return d
     End Function
 
+    Private Function Nilai(p As Dictionary(Of String, String), nama As String) As String
+        Return If(p.ContainsKey(nama), p(nama), "")
+    End Function
+
     Private Function Jalur(alamat As String) As String
         Dim tanya = alamat.IndexOf("?"c)
         Return Uri.UnescapeDataString(If(tanya < 0, alamat, alamat.Substring(0, tanya)))
@@ -147,15 +151,15 @@ Module Program
                 jenis = "text/xml"
                 Dim isi As String
                 If p.ContainsKey("username") Then
-                    Dim k = Masuk("qrz", p("username"), If(p.ContainsKey("password"), p("password"), ""))
+                    Dim k = Masuk("qrz", p("username"), Nilai(p, "password"))
                     isi = E("Session", If(k = "", X("Error", "Username/password incorrect"), X("Key", k)))
-                ElseIf Not SesiSah("qrz", If(p.ContainsKey("s"), p("s"), Nothing)) Then
+                ElseIf Not SesiSah("qrz", Nilai(p, "s")) Then
                     isi = E("Session", X("Error", "Session Timeout"))
                 Else
-                    Dim d = Cari(If(p.ContainsKey("callsign"), p("callsign"), ""))
+                    Dim d = Cari(Nilai(p, "callsign"))
                     Dim kunci = X("Key", p("s"))
                     If d Is Nothing Then
-                        isi = "<Session>" & X("Error", "Not found: " & p("callsign")) & kunci & "</Session>"
+                        isi = "<Session>" & X("Error", "Not found: " & Nilai(p, "callsign")) & kunci & "</Session>"
                     Else
                         Dim nama = d("Nama").Split(" "c)
                         isi = "<Callsign>" & X("call", d("Callsign")) & X("fname", String.Join(" ", nama.Take(nama.Length - 1))) &
@@ -168,12 +172,12 @@ Module Program
                 jenis = "text/xml"
                 Dim isi As String
                 If p.ContainsKey("u") Then
-                    Dim k = Masuk("hamqth", p("u"), If(p.ContainsKey("p"), p("p"), ""))
+                    Dim k = Masuk("hamqth", p("u"), Nilai(p, "p"))
                     isi = E("session", If(k = "", X("error", "Wrong user name or password"), X("session_id", k)))
-                ElseIf Not SesiSah("hamqth", If(p.ContainsKey("id"), p("id"), Nothing)) Then
+                ElseIf Not SesiSah("hamqth", Nilai(p, "id")) Then
                     isi = E("session", X("error", "Session does not exist or expired"))
                 Else
-                    Dim d = Cari(If(p.ContainsKey("callsign"), p("callsign"), ""))
+                    Dim d = Cari(Nilai(p, "callsign"))
                     If d Is Nothing Then
                         isi = E("session", X("error", "Callsign not found"))
                     Else
@@ -198,7 +202,7 @@ Module Program
             Case "app.qsolog.example"
                 If jalan = "/api/callsign.php" Then
                     jenis = "application/json"
-                    Dim call_ = If(p.ContainsKey("call"), p("call"), "")
+                    Dim call_ = Nilai(p, "call")
                     Dim d = Cari(call_)
                     If d Is Nothing OrElse d("Negara") <> "Indonesia" Then
                         Return json.Serialize(New Dictionary(Of String, Object) From {
