@@ -1383,6 +1383,8 @@ Public Class Form1
         sedangIsiOtomatis = True
         Try
             txtCallsign.Text = Convert.ToString(data("Callsign"))
+            ' The loaded name, city and province are kept: no callbook lookup for this text.
+            tmrCariCallsign.Stop()
             cboBand.Text = Convert.ToString(data("Band"))
             cboMode.Text = Convert.ToString(data("Mode"))
             txtFreq.Text = Convert.ToString(data("Freq"))
@@ -1442,6 +1444,23 @@ Public Class Form1
             ' ones, and an online failure stays silent.
             Await CariDxAsync(callsign, True)
             Exit Function
+        End If
+
+        ' Indonesian calls are asked from the ORARI callsign API first; a miss goes on to DX.
+        If DxLookup.IsIndonesia(callsign) Then
+            Dim orari As CallsignResult = Await CallsignLookup.CariCallsignAsync(callsign)
+            If orari.Ditemukan Then
+                If orari.Nama <> "" Then txtNama.Text = orari.Nama
+                If orari.Provinsi <> "" Then txtProvinsi.Text = orari.Provinsi
+                If orari.Kota <> "" Then txtKota.Text = orari.Kota
+                If orari.Grid <> "" Then txtGrid.Text = orari.Grid
+                SetStatus("Ditemukan: " & callsign & " → " & orari.Nama & "  [ORARI]")
+                Try
+                    Database.SimpanHasilCariKeCallbook(callsign, orari.Nama, orari.Provinsi, orari.Kota, orari.Grid)
+                Catch
+                End Try
+                Exit Function
+            End If
         End If
 
         SetStatus("Mencari " & callsign & " ke DX (QRZ/HamQTH/Callsook)...")
@@ -2665,7 +2684,7 @@ Public Class Form1
         lblRadioNama.AutoSize = False
         lblRadioNama.AutoEllipsis = True
         lblRadioNama.Width = 192
-        lblRadioNama.Height = 18
+        lblRadioNama.Height = 19
         lblRadioNama.Left = 32
         lblRadioNama.Top = 5
         panel.Controls.Add(lblRadioNama)

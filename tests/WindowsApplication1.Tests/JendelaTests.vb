@@ -35,6 +35,29 @@ Public Class JendelaTests
     End Sub
 
     <Fact>
+    Public Sub EditQsoMenyimpanNilaiYangDimuat()
+        DatabaseBaru()
+        Dim id = CInt(Database.InsertKegiatan("Kontes Uji", "YB1ABC", "YB1OPR", "OI33"))
+        Database.TambahQSO(id, "YB5ZZZ", "40M", "7.130", "SSB", "2026-12-16", "01:02:03", "59", "59", "Eka", "Sumatera Barat", "awal", "PADANG", "OI39")
+        Database.SimpanHasilCariKeCallbook("YB5ZZZ", "", "", "", "OI39")
+        Using w = Form1Kegiatan(id)
+            CType(Ambil(w, "chkModeOffline"), CheckBox).Checked = True
+            Panggil(w, "MuatDaftarLog")
+            CType(Ambil(w, "dgvLog"), DataGridView).Rows(0).Selected = True
+            Panggil(w, "EditQsoTerpilih", w, EventArgs.Empty)
+            Dim sampai = Date.Now.AddMilliseconds(800)
+            Do While Date.Now < sampai
+                Application.DoEvents()
+                Threading.Thread.Sleep(20)
+            Loop
+            CType(Ambil(w, "txtCatatan"), TextBox).Text = "diubah"
+            Panggil(w, "btnLogQSO_Click", w, EventArgs.Empty)
+        End Using
+        Dim q = Database.AmbilSemuaQSO(id).Rows(0)
+        Assert.Equal({"Eka", "PADANG", "Sumatera Barat", "diubah"}, {q("Nama"), q("Kota"), q("Provinsi"), q("Catatan")})
+    End Sub
+
+    <Fact>
     Public Sub AdifRekamanDiterjemahkan()
         Using w As New Form1()
             Dim adif = "hdr <EOH> <CALL:6>ja1abc<QSO_DATE:8>20261216<TIME_ON:3>930<FREQ:6>14,074<MODE:4>MFSK<SUBMODE:3>FT4" &
