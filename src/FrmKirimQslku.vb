@@ -100,6 +100,7 @@ Public Class FrmKirimQslku
         If daftar.Count = 0 Then
             lblQso.Text = "Belum ada QSO."
             btnSebelum.Enabled = False : btnBerikut.Enabled = False : btnTandai.Enabled = False
+            btnTandai.Text = "✔ Terkirim"
             Return
         End If
         posisi = Math.Max(0, Math.Min(daftar.Count - 1, i))
