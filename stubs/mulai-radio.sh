@@ -9,10 +9,11 @@ command -v socat >/dev/null && command -v gcc >/dev/null || {
     apt-get update -qq; DEBIAN_FRONTEND=noninteractive apt-get install -y -qq socat gcc libc6-dev >/dev/null; }
 gcc -shared -fPIC -O2 -o RadioStub/ptymodem.so RadioStub/ptymodem.c -ldl
 dotnet build RadioStub -nologo -v q >/dev/null
-pkill -f "socat pty,raw,echo=0,link=/tmp/ttyRADIO" 2>/dev/null || true
+[ -f radio.pid ] && kill "$(cat radio.pid)" 2>/dev/null || true
 socat pty,raw,echo=0,link=/tmp/ttyRADIO pty,raw,echo=0,link=/tmp/ttyRADIO-stub &
 SOCAT=$!
-trap 'kill $SOCAT 2>/dev/null' EXIT
+echo $SOCAT > radio.pid
+trap 'kill $SOCAT 2>/dev/null; [ "$(cat radio.pid 2>/dev/null)" = "$SOCAT" ] && rm -f radio.pid' EXIT
 sleep 1
 echo "Program: LD_PRELOAD=$PWD/RadioStub/ptymodem.so MONO_IOMAP=all mono src/bin/Debug/net48/WindowsApplication1.exe"
 echo "Di ⚙: protokol Kenwood, port /tmp/ttyRADIO, 9600 baud."
