@@ -241,6 +241,9 @@ Public Class Form3
         dgvKegiatan.DefaultCellStyle.SelectionForeColor = Color.FromArgb(21, 67, 96)
         dgvKegiatan.AlternatingRowsDefaultCellStyle.BackColor = Color.FromArgb(245, 250, 254)
         AddHandler dgvKegiatan.SelectionChanged, AddressOf dgvKegiatan_SelectionChanged
+        ' A click on the row that is already current changes no selection, so it fills the inputs
+        ' here.
+        AddHandler dgvKegiatan.CellClick, AddressOf dgvKegiatan_SelectionChanged
         Me.Controls.Add(dgvKegiatan)
         lblJumlah.Left = 15
         ' Sits 10 px below the bottom of the grid and group box (62 + 340).
@@ -358,8 +361,12 @@ Public Class Form3
             "Konfirmasi", MessageBoxButtons.YesNo, MessageBoxIcon.Warning)
         ' Any answer other than Yes leaves the data and the inputs untouched.
         If hasil = DialogResult.Yes Then
-            Database.DeleteKegiatan(idSedangDiedit)
-            MuatDaftar()
+            Try
+                Database.DeleteKegiatan(idSedangDiedit)
+                MuatDaftar()
+            Catch ex As Exception
+                MessageBox.Show("Gagal menghapus kegiatan: " & ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            End Try
         End If
     End Sub
     ''' <summary>

@@ -58,6 +58,22 @@ Public Class JendelaTests
     End Sub
 
     <Fact>
+    Public Sub KegiatanBarisTerpilihBisaDiklik()
+        DatabaseBaru()
+        Dim id = CInt(Database.InsertKegiatan("Kontes Uji", "YB1ABC", "YB1OPR", "OI33"))
+        Using dlg As New Form3()
+            dlg.Show()
+            Application.DoEvents()
+            Dim dgv = CType(Ambil(dlg, "dgvKegiatan"), DataGridView)
+            Assert.Equal(-1, Ambil(dlg, "idSedangDiedit"))
+            ' The first row is already current, so the click changes no selection.
+            dgv.GetType().GetMethod("OnCellClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(dgv, {New DataGridViewCellEventArgs(1, 0)})
+            Assert.Equal(id, Ambil(dlg, "idSedangDiedit"))
+            Assert.Equal("Kontes Uji", CType(Ambil(dlg, "txtNamaKegiatan"), TextBox).Text)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AdifRekamanDiterjemahkan()
         Using w As New Form1()
             Dim adif = "hdr <EOH> <CALL:6>ja1abc<QSO_DATE:8>20261216<TIME_ON:3>930<FREQ:6>14,074<MODE:4>MFSK<SUBMODE:3>FT4" &
