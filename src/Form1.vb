@@ -1449,6 +1449,8 @@ Public Class Form1
         ' Indonesian calls are asked from the ORARI callsign API first; a miss goes on to DX.
         If DxLookup.IsIndonesia(callsign) Then
             Dim orari As CallsignResult = Await CallsignLookup.CariCallsignAsync(callsign)
+            ' A result for a callsign no longer in the box (changed, or the form cleared) is dropped.
+            If txtCallsign.Text.Trim().ToUpper() <> callsign Then Exit Function
             If orari.Ditemukan Then
                 If orari.Nama <> "" Then txtNama.Text = orari.Nama
                 If orari.Provinsi <> "" Then txtProvinsi.Text = orari.Provinsi
@@ -1482,6 +1484,8 @@ Public Class Form1
             hasil = Nothing
         End Try
 
+        ' Dropped when the callsign box has changed meanwhile, as after the ORARI lookup.
+        If txtCallsign.Text.Trim().ToUpper() <> callsign Then Exit Function
         ' Code after the await runs on the UI thread, so the text boxes can be set directly.
         If hasil IsNot Nothing AndAlso hasil.DitemukanInternet Then
             If hasil.Nama <> "" Then txtNama.Text = hasil.Nama
@@ -1490,7 +1494,7 @@ Public Class Form1
             If hasil.Grid <> "" Then txtGrid.Text = hasil.Grid
             SetStatus("Ditemukan: " & callsign & " → " & hasil.Nama & "  [" & hasil.Sumber & "]")
             ' A grid found online is saved into the local callbook for later offline lookups.
-            SimpanGridKeCallbook(callsign)
+            If hasil.Grid <> "" Then SimpanGridKeCallbook(callsign)
             Exit Function
         End If
 
