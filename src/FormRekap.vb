@@ -605,7 +605,7 @@ Public Class FormRekap
         Next
 
         IsiChip(lblBand, "b:",
-                valid.GroupBy(Function(q) q.Band).OrderBy(Function(g) UrutBand(g.Key)))
+                valid.GroupBy(Function(q) q.Band, StringComparer.OrdinalIgnoreCase).OrderBy(Function(g) UrutBand(g.Key)))
         IsiChip(lblMode, "m:",
                 valid.GroupBy(Function(q) q.Mode).OrderByDescending(Function(g) g.Count))
 
@@ -626,6 +626,11 @@ Public Class FormRekap
 
     Private Sub IsiChip(f As FlowLayoutPanel, awalan As String,
                         grup As IEnumerable(Of IGrouping(Of String, Baris)))
+        ' The old chips and their own fonts are released; the placeholder label shares the strip's.
+        For Each c As Control In f.Controls.Cast(Of Control)().ToArray()
+            If TypeOf c Is Button Then c.Font.Dispose()
+            c.Dispose()
+        Next
         f.SuspendLayout() : f.Controls.Clear()
         For Each g In grup
             ' An empty band or mode gives the key "b:" or "m:". Cocok then matches rows whose
