@@ -219,7 +219,9 @@ Public Module KartuQsl
             g.FillRectangle(sikat, 0, 0, LEBAR, 700)
         End Using
         ' ...menyatu ke bawah
-        g.FillRectangle(New SolidBrush(Color.FromArgb(200, 232, 252)), 0, 699, LEBAR, 361)
+        Using sikatBawah As New SolidBrush(Color.FromArgb(200, 232, 252))
+            g.FillRectangle(sikatBawah, 0, 699, LEBAR, 361)
+        End Using
 
         ' cahaya matahari
         Using g1 As New GraphicsPath
