@@ -60,22 +60,22 @@ Public Class SetelanKartuQsl
         End Try
 
         Dim hasil As New SetelanKartuQsl
-        Dim am = Function(k As String, bawaan As String) If(map.ContainsKey(k), map(k), bawaan)
-        hasil.SubJudul = am("SubJudul", hasil.SubJudul)
-        hasil.Logo1 = am("Logo1", hasil.Logo1)
-        hasil.Logo2 = am("Logo2", hasil.Logo2)
-        hasil.RemarksBawaan = am("RemarksBawaan", hasil.RemarksBawaan)
-        hasil.LinkQr = am("LinkQr", hasil.LinkQr)
+        Dim ambil = Function(k As String, bawaan As String) If(map.ContainsKey(k), map(k), bawaan)
+        hasil.SubJudul = ambil("SubJudul", hasil.SubJudul)
+        hasil.Logo1 = ambil("Logo1", hasil.Logo1)
+        hasil.Logo2 = ambil("Logo2", hasil.Logo2)
+        hasil.RemarksBawaan = ambil("RemarksBawaan", hasil.RemarksBawaan)
+        hasil.LinkQr = ambil("LinkQr", hasil.LinkQr)
         ' A missing key or any value other than "0" means on.
-        hasil.TulisHeader = am("TulisHeader", "1") <> "0"
-        hasil.TampilQr = am("TampilQr", "1") <> "0"
+        hasil.TulisHeader = ambil("TulisHeader", "1") <> "0"
+        hasil.TampilQr = ambil("TampilQr", "1") <> "0"
 
-        Dim k2 As String = Kunci(kegiatan)
+        Dim kunciKegiatan As String = Kunci(kegiatan)
         ' A stored Judul1, even an empty one, stops the automatic split. Judul2 is only read
         ' alongside it.
-        If map.ContainsKey("Judul1@" & k2) Then
-            hasil.Judul1 = map("Judul1@" & k2)
-            hasil.Judul2 = am("Judul2@" & k2, "")
+        If map.ContainsKey("Judul1@" & kunciKegiatan) Then
+            hasil.Judul1 = map("Judul1@" & kunciKegiatan)
+            hasil.Judul2 = ambil("Judul2@" & kunciKegiatan, "")
         Else
             ' Jika tidak ada, pecah otomatis judul kegiatan jadi dua baris.
             SetelanKartuQsl.BagiJudul(If(kegiatan, ""), hasil.Judul1, hasil.Judul2)
@@ -97,17 +97,17 @@ Public Class SetelanKartuQsl
             End If
             ' Each entry must stay on one line, because a CR or LF in a value would break it into
             ' a bad line when the file is read back.
-            Dim sm = Function(v As String) If(v, "").Replace(Convert.ToChar(13), " "c).Replace(Convert.ToChar(10), " "c)
-            map("SubJudul") = sm(SubJudul)
-            map("Logo1") = sm(Logo1)
-            map("Logo2") = sm(Logo2)
-            map("RemarksBawaan") = sm(RemarksBawaan)
-            map("LinkQr") = sm(LinkQr)
+            Dim satuBaris = Function(v As String) If(v, "").Replace(vbCr, " ").Replace(vbLf, " ")
+            map("SubJudul") = satuBaris(SubJudul)
+            map("Logo1") = satuBaris(Logo1)
+            map("Logo2") = satuBaris(Logo2)
+            map("RemarksBawaan") = satuBaris(RemarksBawaan)
+            map("LinkQr") = satuBaris(LinkQr)
             map("TulisHeader") = If(TulisHeader, "1", "0")
             map("TampilQr") = If(TampilQr, "1", "0")
-            Dim k2 As String = Kunci(kegiatan)
-            map("Judul1@" & k2) = sm(Judul1)
-            map("Judul2@" & k2) = sm(Judul2)
+            Dim kunciKegiatan As String = Kunci(kegiatan)
+            map("Judul1@" & kunciKegiatan) = satuBaris(Judul1)
+            map("Judul2@" & kunciKegiatan) = satuBaris(Judul2)
             System.IO.File.WriteAllLines(FileSetelan(),
                 map.Select(Function(kv) kv.Key & "=" & kv.Value).ToArray(), New System.Text.UTF8Encoding(False))
         Catch
