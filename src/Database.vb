@@ -370,11 +370,11 @@ Module Database
             conn.Open()
 
             ' Cek apakah ini kegiatan pertama (belum ada)
-            Dim adaSebelumnya As Boolean
+            Dim kegiatanPertama As Boolean
             Using cmdCek As New SQLiteCommand("SELECT COUNT(*) FROM Kegiatan", conn)
                 ' True when the Kegiatan table was still empty before this insert, so the activity
                 ' being created is the first one.
-                adaSebelumnya = Convert.ToInt32(cmdCek.ExecuteScalar()) = 0
+                kegiatanPertama = Convert.ToInt32(cmdCek.ExecuteScalar()) = 0
             End Using
 
             Dim sql As String = "INSERT INTO Kegiatan (NamaKegiatan, CallsignStasiun, CallsignOperator, GridLocator, TanggalDibuat) " &
@@ -393,7 +393,7 @@ Module Database
             End Using
 
             ' Jika ini kegiatan pertama, pindahkan semua QSO tanpa kegiatan ke sini
-            If adaSebelumnya Then
+            If kegiatanPertama Then
                 ' Only the first activity adopts unassigned contacts, both those stored with 0 by
                 ' the short TambahQSO overload and any with NULL. Later activities start empty.
                 Using cmdMigrasi As New SQLiteCommand("UPDATE QSO SET KegiatanId = @Id WHERE KegiatanId = 0 OR KegiatanId IS NULL", conn)
