@@ -17,7 +17,7 @@ Public Class Form1
     Private kegiatanCallsignOperator As String = ""
     Private kegiatanGrid As String = ""
 
-    ' Komponen header baru
+    ' Komponen header
     Private lblKegiatanNama As New Label()
     Private lblKegiatanInfo As New Label()
     Private btnGantiKegiatan As New Button()
@@ -78,7 +78,7 @@ Public Class Form1
     ' melompat ke ujung depan untuk mulai menulis prefix.
     Private suffixAktif As Boolean = False
     Private suffixSudahLompat As Boolean = False
-    Private tipSuffix As New ToolTip()
+    Private tip As New ToolTip()
 
     ' Radio CAT real-time (opsional)
     Private radio As New RadioCat()
@@ -496,7 +496,7 @@ Public Class Form1
 
                 lblKegiatanNama.Text = kegiatanNama
                 ' Tooltip menampilkan nama penuh (untuk nama panjang yang di-ellipsis)
-                tipSuffix.SetToolTip(lblKegiatanNama, kegiatanNama)
+                tip.SetToolTip(lblKegiatanNama, kegiatanNama)
                 lblKegiatanInfo.Text = "Stasiun: " & kegiatanCallsignStasiun & "    ·    Operator: " & kegiatanCallsignOperator & "    ·    Grid: " & kegiatanGrid
                 If Me.IsHandleCreated Then
                     MuatDaftarLog()
@@ -572,7 +572,7 @@ Public Class Form1
         If hp Is Nothing Then Exit Sub
 
         ' The full panel height; items are centred by halving the space left over.
-        Dim centerY = hp.ClientSize.Height
+        Dim tinggiPanel = hp.ClientSize.Height
 
         ' Susun dari posisi paling kanan:
         ' tombol keluar - ganti kegiatan - jam lokal - jam UTC - roda
@@ -583,14 +583,14 @@ Public Class Form1
         btnGantiKegiatan.Left = xGanti
 
         lblJamLokal.Left = xGanti - 14 - lblJamLokal.Width
-        lblJamLokal.Top = (centerY - lblJamLokal.Height) \ 2
+        lblJamLokal.Top = (tinggiPanel - lblJamLokal.Height) \ 2
 
         lblJamUtc.Left = lblJamLokal.Left - 14 - lblJamUtc.Width
         lblJamUtc.Top = lblJamLokal.Top
 
         ' Roda di ujung kiri - agar tidak menumpuk / tabrakan
         picRoda.Left = lblJamUtc.Left - 6 - picRoda.Width
-        picRoda.Top = (centerY - picRoda.Height) \ 2
+        picRoda.Top = (tinggiPanel - picRoda.Height) \ 2
 
         ' Nama dan callsign kegiatan dibatasi lebarnya, di-ellipsis (...)
         ' kalau terlalu panjang, dan diletakkan di kiri
@@ -838,7 +838,7 @@ Public Class Form1
         btnKeluar.TabStop = False
         panel.Controls.Add(btnKeluar)
         AddHandler btnKeluar.Click, AddressOf btnKeluar_Click
-        tipSuffix.SetToolTip(btnKeluar, "Keluar dari SYRENIX Logger")
+        tip.SetToolTip(btnKeluar, "Keluar dari SYRENIX Logger")
 
         ' Tombol Ganti Kegiatan (di kiri tombol X) dengan lebar supaya
         ' teks tidak terpotong
@@ -901,7 +901,7 @@ Public Class Form1
         panel.Controls.Add(lblSuffix)
         lblSuffix.BringToFront()
         AddHandler lblSuffix.Click, AddressOf lblSuffix_Click
-        tipSuffix.SetToolTip(lblSuffix, "Mode Suffix ON: ketik suffix dulu (mis. SYRENIX), kursor otomatis" & vbCrLf &
+        tip.SetToolTip(lblSuffix, "Mode Suffix ON: ketik suffix dulu (mis. SYRENIX), kursor otomatis" & vbCrLf &
                                         "pindah ke depan untuk mengetik prefix (mis. YD1)." & vbCrLf &
                                         "Untuk suffix 1-2 huruf, tekan Spasi untuk pindah ke depan.")
 
@@ -985,21 +985,21 @@ Public Class Form1
         btnRekap.Text = "📊 Rekap"
         btnPeta.Text = "🗺 Peta"
         btnQslCard.Text = "🎴 QSL Card"
-        Dim bantuan As Button() = {btnLogQSO, btnWaktuSekarang, btnBersihkan,
+        Dim tombolAksi As Button() = {btnLogQSO, btnWaktuSekarang, btnBersihkan,
                                    btnCallbook, btnKirimQsl, btnQslCard,
                                    btnRekap, btnPeta, btnPanduan}
-        ' One width per button in the same order as `bantuan`; both arrays must have the same
+        ' One width per button in the same order as `tombolAksi`; both arrays must have the same
         ' length.
         Dim lebarTiap As Integer() = {110, 112, 80, 96, 96, 96, 78, 70, 84}
-        Dim bantuanLeft As Integer = 12
-        For i = 0 To bantuan.Length - 1
-            bantuan(i).Left = bantuanLeft
-            bantuan(i).Top = baris3
-            bantuan(i).Width = lebarTiap(i)
-            bantuan(i).Height = 28
-            GayaTombol(bantuan(i))
-            panel.Controls.Add(bantuan(i))
-            bantuanLeft += lebarTiap(i) + 6
+        Dim kiriTombol As Integer = 12
+        For i = 0 To tombolAksi.Length - 1
+            tombolAksi(i).Left = kiriTombol
+            tombolAksi(i).Top = baris3
+            tombolAksi(i).Width = lebarTiap(i)
+            tombolAksi(i).Height = 28
+            GayaTombol(tombolAksi(i))
+            panel.Controls.Add(tombolAksi(i))
+            kiriTombol += lebarTiap(i) + 6
         Next
         ' Log QSO (aksi utama) ditonjolkan dengan warna solid supaya diketahui cara logging
         btnLogQSO.BackColor = warnaAksen
@@ -1036,8 +1036,8 @@ Public Class Form1
         ' Kotak ceklis Offline (di sebelah kanan tombol Panduan)
         chkModeOffline.Text = "Offline (paksa)"
         ttRekapPetaKartu.SetToolTip(chkModeOffline, "Mode Offline (paksa): pencarian hanya memakai Callbook lokal")
-        ' `bantuanLeft` has moved past the last button, so the check box starts right after it.
-        chkModeOffline.Left = bantuanLeft + 8
+        ' `kiriTombol` has moved past the last button, so the check box starts right after it.
+        chkModeOffline.Left = kiriTombol + 8
         chkModeOffline.Top = baris3 + 5
         chkModeOffline.AutoSize = True
         chkModeOffline.ForeColor = warnaTeksGelap
@@ -1089,7 +1089,7 @@ Public Class Form1
         ' Reloads on every keystroke.
         AddHandler txtCari.TextChanged, Sub() MuatDaftarLog()
 
-        Dim lblBand As New Label() With {.Text = "Band:", .Left = txtCari.Left + 150 + 20, .Top = 12, .AutoSize = True, .ForeColor = warnaTeksGelap}
+        Dim lblBand As New Label() With {.Text = "Band:", .Left = txtCari.Left + txtCari.Width + 20, .Top = 12, .AutoSize = True, .ForeColor = warnaTeksGelap}
         panel.Controls.Add(lblBand)
         cboFilterBand.DropDownStyle = ComboBoxStyle.DropDownList
         ' Index 0 means no filter; `MuatDaftarLog` sends an empty string for it.
@@ -1102,7 +1102,7 @@ Public Class Form1
         panel.Controls.Add(cboFilterBand)
         AddHandler cboFilterBand.SelectedIndexChanged, Sub() MuatDaftarLog()
 
-        Dim lblMode As New Label() With {.Text = "Mode:", .Left = cboFilterBand.Left + 100 + 20, .Top = 12, .AutoSize = True, .ForeColor = warnaTeksGelap}
+        Dim lblMode As New Label() With {.Text = "Mode:", .Left = cboFilterBand.Left + cboFilterBand.Width + 20, .Top = 12, .AutoSize = True, .ForeColor = warnaTeksGelap}
         panel.Controls.Add(lblMode)
         cboFilterMode.DropDownStyle = ComboBoxStyle.DropDownList
         cboFilterMode.Items.Add("Semua Mode")
@@ -1268,8 +1268,7 @@ Public Class Form1
         lblStatus.TextAlign = ContentAlignment.MiddleLeft
         lblStatus.ForeColor = Color.DimGray
 
-        Dim label As ToolStripStatusLabel
-        For Each label In {lblTotalQsoNilai, lblCallsignUnikNilai, lblBandUnikNilai, lblFooter}
+        For Each label As ToolStripStatusLabel In {lblTotalQsoNilai, lblCallsignUnikNilai, lblBandUnikNilai, lblFooter}
             label.BorderSides = ToolStripStatusLabelBorderSides.Left
             label.BorderStyle = Border3DStyle.Etched
             label.Padding = New Padding(6, 0, 6, 0)
@@ -1719,9 +1718,9 @@ Public Class Form1
 
         Using dlg As New SaveFileDialog()
             dlg.Filter = "ADIF File (*.adi)|*.adi|Semua File (*.*)|*.*"
-            Dim hurufC As String = System.Text.RegularExpressions.Regex.Replace(kegiatanCallsignStasiun.ToUpper(), "[^A-Z0-9]", "")
-            If hurufC = "" Then hurufC = "SYRENIX"
-            dlg.FileName = hurufC & "_" & Date.UtcNow.ToString("yyyy-MM-dd") & ".adi"
+            Dim callBersih As String = System.Text.RegularExpressions.Regex.Replace(kegiatanCallsignStasiun.ToUpper(), "[^A-Z0-9]", "")
+            If callBersih = "" Then callBersih = "SYRENIX"
+            dlg.FileName = callBersih & "_" & Date.UtcNow.ToString("yyyy-MM-dd") & ".adi"
 
             If dlg.ShowDialog() = DialogResult.OK Then
                 Try
@@ -1741,21 +1740,19 @@ Public Class Form1
     ''' </summary>
     Private Function TulisAdif(dt As DataTable, namaFile As String) As Integer
         ' Header ADIF (gaya WSJT-X): komentar judul, hak cipta, identitas logbook
-        Dim CRLF As String = vbCrLf
-
         Dim sb As New System.Text.StringBuilder()
         Dim utc As Date = Date.UtcNow
 
-        sb.Append("ADIF Export from SYRENIX Logger" & CRLF)
-        sb.Append("Copyright (c) " & utc.Year.ToString() & CRLF)
-        sb.Append("----------------------------------" & CRLF)
-        sb.Append("Logbook Name      : " & kegiatanNama & CRLF)
-        sb.Append("Station Callsign  : " & kegiatanCallsignStasiun & CRLF)
-        sb.Append("Operator Callsign : " & kegiatanCallsignOperator & CRLF)
-        sb.Append("Grid              : " & kegiatanGrid & CRLF)
-        sb.Append("ADIF Created on   : " & utc.ToString("M/d/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "  " & utc.ToString("HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " UTC" & CRLF)
+        sb.Append("ADIF Export from SYRENIX Logger" & vbCrLf)
+        sb.Append("Copyright (c) " & utc.Year.ToString() & vbCrLf)
+        sb.Append("----------------------------------" & vbCrLf)
+        sb.Append("Logbook Name      : " & kegiatanNama & vbCrLf)
+        sb.Append("Station Callsign  : " & kegiatanCallsignStasiun & vbCrLf)
+        sb.Append("Operator Callsign : " & kegiatanCallsignOperator & vbCrLf)
+        sb.Append("Grid              : " & kegiatanGrid & vbCrLf)
+        sb.Append("ADIF Created on   : " & utc.ToString("M/d/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "  " & utc.ToString("HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " UTC" & vbCrLf)
         ' Readers skip everything before `<EOH>`, as `BacaFileAdif` does.
-        sb.Append("<EOH>" & CRLF & CRLF)
+        sb.Append("<EOH>" & vbCrLf & vbCrLf)
 
         ' Susun QSO diurutkan berdasarkan tanggal & waktu
         Dim dv As New DataView(dt)
@@ -1811,7 +1808,7 @@ Public Class Form1
             sb.Append(FieldAdif("GRIDSQUARE", Kolom(r, "Grid")))
             sb.Append(FieldAdif("NAME", Kolom(r, "Nama")))
             sb.Append(FieldAdif("QTH", Kolom(r, "Kota")))
-            sb.Append("<EOR>" & CRLF & CRLF)
+            sb.Append("<EOR>" & vbCrLf & vbCrLf)
             jumlahQso += 1
         Next
 
@@ -2064,18 +2061,15 @@ Public Class Form1
         k.Remarks = Kolom(r, "Catatan")
         ' Tanggal -> yyyy-MM-dd, jam -> HH:mm:ss (untuk ditampilkan di kartu)
         Dim tgl As String = HanyaAngka(Kolom(r, "TanggalUTC"))
-        Dim dtTgl As Date
         If r.Table.Columns.Contains("TanggalUTC") AndAlso TypeOf r("TanggalUTC") Is Date Then
-            dtTgl = CDate(r("TanggalUTC"))
-            tgl = dtTgl.ToString("yyyyMMdd")
+            tgl = CDate(r("TanggalUTC")).ToString("yyyyMMdd")
         End If
         ' Kartu QSL -> pakai yyyy-MM-dd
         k.Tanggal = If(tgl.Length < 8, Kolom(r, "TanggalUTC"),
                        tgl.Substring(0, 4) & "-" & tgl.Substring(4, 2) & "-" & tgl.Substring(6, 2))
         Dim jam As String = HanyaAngka(Kolom(r, "WaktuUTC"))
         If r.Table.Columns.Contains("WaktuUTC") AndAlso TypeOf r("WaktuUTC") Is Date Then
-            dtTgl = CDate(r("WaktuUTC"))
-            jam = dtTgl.ToString("HHmmss")
+            jam = CDate(r("WaktuUTC")).ToString("HHmmss")
         End If
         ' Kartu -> jam HH:mm:ss
         If jam.Length >= 6 Then
@@ -2116,9 +2110,9 @@ Public Class Form1
             dlg.Filter = "Cabrillo File (*.log)|*.log|Cabrillo File (*.cbr)|*.cbr|Semua File (*.*)|*.*"
             ' The file name is the station callsign reduced to A-Z and 0-9 plus the UTC date. A
             ' fixed name is used when nothing is left.
-            Dim hurufC As String = System.Text.RegularExpressions.Regex.Replace(kegiatanCallsignStasiun.ToUpper(), "[^A-Z0-9]", "")
-            If hurufC = "" Then hurufC = "SYRENIX"
-            dlg.FileName = hurufC & "_" & Date.UtcNow.ToString("yyyy-MM-dd") & ".log"
+            Dim callBersih As String = System.Text.RegularExpressions.Regex.Replace(kegiatanCallsignStasiun.ToUpper(), "[^A-Z0-9]", "")
+            If callBersih = "" Then callBersih = "SYRENIX"
+            dlg.FileName = callBersih & "_" & Date.UtcNow.ToString("yyyy-MM-dd") & ".log"
 
             If dlg.ShowDialog() = DialogResult.OK Then
                 Try
@@ -2137,33 +2131,32 @@ Public Class Form1
     ''' of QSO lines.
     ''' </summary>
     Private Function TulisCabrillo(dt As DataTable, namaFile As String, st As SetelanCabrillo) As Integer
-        Dim CRLF As String = vbCrLf
         Dim sb As New System.Text.StringBuilder()
 
         ' Callsign huruf besar
         Dim myCall As String = kegiatanCallsignStasiun.Trim().ToUpper()
 
         ' --- HEADER CABRILLO (WSJT-X style) ---
-        sb.Append("START-OF-LOG: 3.0" & CRLF)
-        sb.Append("CREATED-BY: SYRENIX Logger V2.2" & CRLF)
+        sb.Append("START-OF-LOG: 3.0" & vbCrLf)
+        sb.Append("CREATED-BY: SYRENIX Logger V2.2" & vbCrLf)
         ' Calling `Trim` on `st.Contest`, `st.Nama`, `st.Alamat` and `st.Email` requires them not
         ' to be Nothing. The caller fills Contest from the event name when it is empty.
-        sb.Append("CONTEST: " & st.Contest.Trim().ToUpper() & CRLF)
-        sb.Append("CALLSIGN: " & myCall & CRLF)
-        If kegiatanGrid.Trim() <> "" Then sb.Append("GRID-LOCATOR: " & kegiatanGrid.Trim().ToUpper() & CRLF)
-        sb.Append("CATEGORY-OPERATOR: " & st.KategoriOperator & CRLF)
-        sb.Append("CATEGORY-ASSISTED: NON-ASSISTED" & CRLF)
-        sb.Append("CATEGORY-BAND: " & st.KategoriBand & CRLF)
-        sb.Append("CATEGORY-MODE: " & st.KategoriMode & CRLF)
-        sb.Append("CATEGORY-POWER: " & st.KategoriPower & CRLF)
-        sb.Append("CATEGORY-STATION: FIXED" & CRLF)
-        sb.Append("CATEGORY-TRANSMITTER: ONE" & CRLF)
-        sb.Append("CLAIMED-SCORE: 0" & CRLF)
-        sb.Append("OPERATORS: " & kegiatanCallsignOperator.Trim().ToUpper() & CRLF)
-        If st.Nama.Trim() <> "" Then sb.Append("NAME: " & st.Nama.Trim() & CRLF)
-        If st.Alamat.Trim() <> "" Then sb.Append("ADDRESS: " & st.Alamat.Trim() & CRLF)
-        If st.Email.Trim() <> "" Then sb.Append("EMAIL: " & st.Email.Trim() & CRLF)
-        sb.Append("SOAPBOX: Log dibuat dengan SYRENIX Logger V2.2 by YB0ABC" & CRLF)
+        sb.Append("CONTEST: " & st.Contest.Trim().ToUpper() & vbCrLf)
+        sb.Append("CALLSIGN: " & myCall & vbCrLf)
+        If kegiatanGrid.Trim() <> "" Then sb.Append("GRID-LOCATOR: " & kegiatanGrid.Trim().ToUpper() & vbCrLf)
+        sb.Append("CATEGORY-OPERATOR: " & st.KategoriOperator & vbCrLf)
+        sb.Append("CATEGORY-ASSISTED: NON-ASSISTED" & vbCrLf)
+        sb.Append("CATEGORY-BAND: " & st.KategoriBand & vbCrLf)
+        sb.Append("CATEGORY-MODE: " & st.KategoriMode & vbCrLf)
+        sb.Append("CATEGORY-POWER: " & st.KategoriPower & vbCrLf)
+        sb.Append("CATEGORY-STATION: FIXED" & vbCrLf)
+        sb.Append("CATEGORY-TRANSMITTER: ONE" & vbCrLf)
+        sb.Append("CLAIMED-SCORE: 0" & vbCrLf)
+        sb.Append("OPERATORS: " & kegiatanCallsignOperator.Trim().ToUpper() & vbCrLf)
+        If st.Nama.Trim() <> "" Then sb.Append("NAME: " & st.Nama.Trim() & vbCrLf)
+        If st.Alamat.Trim() <> "" Then sb.Append("ADDRESS: " & st.Alamat.Trim() & vbCrLf)
+        If st.Email.Trim() <> "" Then sb.Append("EMAIL: " & st.Email.Trim() & vbCrLf)
+        sb.Append("SOAPBOX: Log dibuat dengan SYRENIX Logger V2.2 by YB0ABC" & vbCrLf)
 
         ' --- QSO ---
         Dim dv As New DataView(dt)
@@ -2194,25 +2187,25 @@ Public Class Form1
             jam = jam.PadRight(4, "0"c).Substring(0, 4)  ' Jadikan HHmm
 
             ' Exchange dikirim (nomor urut / kode tetap) dan diterima
-            Dim satuNoUrut As String
+            Dim exchKirim As String
             ' Three digits with leading zeros: 1 gives "001", 42 gives "042", 1000 gives "1000".
             If st.ExchKirimNomorUrut Then
-                satuNoUrut = jumlahQso.ToString("000")
+                exchKirim = jumlahQso.ToString("000")
             Else
-                satuNoUrut = st.ExchKirim.Trim().ToUpper()
+                exchKirim = st.ExchKirim.Trim().ToUpper()
             End If
-            Dim satuProvinsi As String = ""
+            Dim exchTerima As String = ""
             ' 1 takes the received exchange from the province and 2 from the notes. Any other
             ' value leaves it empty and the field is left off the line.
             Select Case st.ExchTerimaDari
-                Case 1 : satuProvinsi = Kolom(r, "Provinsi").ToUpper()
-                Case 2 : satuProvinsi = Kolom(r, "Catatan").ToUpper()
+                Case 1 : exchTerima = Kolom(r, "Provinsi").ToUpper()
+                Case 2 : exchTerima = Kolom(r, "Catatan").ToUpper()
             End Select
 
             ' Hilangkan spasi di exchange agar tetap satu kolom
-            satuNoUrut = satuNoUrut.Replace(" ", "")
+            exchKirim = exchKirim.Replace(" ", "")
             ' A space would split the value into two columns, so "JAWA BARAT" becomes "JAWABARAT".
-            satuProvinsi = satuProvinsi.Replace(" ", "")
+            exchTerima = exchTerima.Replace(" ", "")
 
             Dim rstS As String = Kolom(r, "RSTSent")
             Dim rstR As String = Kolom(r, "RSTRcvd")
@@ -2235,26 +2228,26 @@ Public Class Form1
             ' RST dikirim
             qsoLine.Append(" " & rstS.PadLeft(3))
             ' Exchange dikirim (nomor urut/kode yang kita beri)
-            If satuNoUrut <> "" Then
+            If exchKirim <> "" Then
                 ' With no sent exchange this column is omitted entirely, and the received call
                 ' moves left.
-                qsoLine.Append(" " & satuNoUrut.PadRight(6))
+                qsoLine.Append(" " & exchKirim.PadRight(6))
             End If
             ' Callsign stasiun yang diterima
             qsoLine.Append(" " & Kolom(r, "Callsign").ToUpper().PadRight(13))
             ' RST diterima
             qsoLine.Append(" " & rstR.PadLeft(3))
             ' Exchange diterima
-            If satuProvinsi <> "" Then
-                qsoLine.Append(" " & satuProvinsi)
+            If exchTerima <> "" Then
+                qsoLine.Append(" " & exchTerima)
             End If
 
             ' `TrimEnd` removes the padding after the received call when no received exchange
             ' follows it.
-            sb.Append(qsoLine.ToString().TrimEnd() & CRLF)
+            sb.Append(qsoLine.ToString().TrimEnd() & vbCrLf)
         Next
 
-        sb.Append("END-OF-LOG:" & CRLF)
+        sb.Append("END-OF-LOG:" & vbCrLf)
         ' UTF-8 without a byte order mark; an existing file is overwritten.
         File.WriteAllText(namaFile, sb.ToString(), New System.Text.UTF8Encoding(False))
         Return jumlahQso
@@ -2268,17 +2261,17 @@ Public Class Form1
     ''' </summary>
     Private Function FrekCabrillo(freq As String, band As String) As String
         ' Konversi MHz ke kHz untuk Cabrillo
-        Dim nilainya As Decimal
+        Dim mhz As Decimal
         ' A comma is accepted as decimal separator and parsing uses the invariant culture, so
         ' Windows regional settings do not change the result.
         If Decimal.TryParse(freq.Replace(",", "."), Globalization.NumberStyles.Number,
-                           Globalization.CultureInfo.InvariantCulture, nilainya) AndAlso nilainya > 0 Then
+                           Globalization.CultureInfo.InvariantCulture, mhz) AndAlso mhz > 0 Then
             ' HF < 30 MHz dalam kHz; VHF/UHF memakai kode band (50, 144, 432)
-            If nilainya < 30 Then Return CLng(nilainya * 1000).ToString()
+            If mhz < 30 Then Return CLng(mhz * 1000).ToString()
             ' Everything from 30 up to 54 MHz is reported as "50".
-            If nilainya < 54 Then Return "50"
-            If nilainya < 148 Then Return "144"
-            If nilainya < 450 Then Return "432"
+            If mhz < 54 Then Return "50"
+            If mhz < 148 Then Return "144"
+            If mhz < 450 Then Return "432"
         End If
 
         ' Kalau freq tak lengkap, pakai band standar
@@ -2372,10 +2365,10 @@ Public Class Form1
 
             ' Band is uppercased to the stored form ("20m" to "20M") before insert; the key
             ' lowercases it again.
-            Dim kuncif As String = KunciImportAdif(qso("call"), qso("tanggal"), qso("waktu"), qso("band"), qso("mode"))
+            Dim kunci As String = KunciImportAdif(qso("call"), qso("tanggal"), qso("waktu"), qso("band"), qso("mode"))
             ' `HashSet.Add` returns False for a key already present. This also skips a record
             ' repeated within the same file, not only ones already in the database.
-            If Not existingKey.Add(kuncif) Then
+            If Not existingKey.Add(kunci) Then
                 lewatDuplikat += 1
                 Continue For
             End If
@@ -2420,14 +2413,14 @@ Public Class Form1
                     ' on a tie the first wins). A Nothing result is cached too, so a missing
                     ' callsign is looked up once per import.
                     If Not cbCache.ContainsKey(csDasar) Then
-                        Dim dd As DataRow = Nothing
+                        Dim hasilCari As DataRow = Nothing
                         Try
                             ' A lookup error is treated like a miss so one bad callbook read does
                             ' not stop the import.
-                            dd = Database.CariCallbook(csDasar)
+                            hasilCari = Database.CariCallbook(csDasar)
                         Catch
                         End Try
-                        cbCache(csDasar) = dd
+                        cbCache(csDasar) = hasilCari
                     End If
                     Dim cb = cbCache(csDasar)
                     If cb IsNot Nothing Then
@@ -2637,10 +2630,10 @@ Public Class Form1
     ''' less, comes back trimmed but otherwise unchanged.
     ''' </summary>
     Private Function RapikanFreqAdif(f As String) As String
-        Dim nilainya As Double
+        Dim mhz As Double
         If Double.TryParse((If(f, "")).Trim().Replace(",", "."), Globalization.NumberStyles.Float,
-                          Globalization.CultureInfo.InvariantCulture, nilainya) AndAlso nilainya > 0 Then
-            Return nilainya.ToString("0.000###", Globalization.CultureInfo.InvariantCulture)
+                          Globalization.CultureInfo.InvariantCulture, mhz) AndAlso mhz > 0 Then
+            Return mhz.ToString("0.000###", Globalization.CultureInfo.InvariantCulture)
         End If
         Return If(f, "").Trim()
     End Function
@@ -2651,8 +2644,8 @@ Public Class Form1
     ''' 23cm, 13cm and 3cm are not in the form's band list.
     ''' </summary>
     Private Function BandDariFreq(f As String) As String
-        Dim nilainya As Double
-        If Not Double.TryParse(f, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, nilainya) Then Return ""
+        Dim mhz As Double
+        If Not Double.TryParse(f, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, mhz) Then Return ""
         ' Each row holds lower bound, upper bound and name; rows are tried in order and the first
         ' match wins.
         Dim rentang(,) As Object = {
@@ -2663,7 +2656,7 @@ Public Class Form1
             {1240.0, 1300.0, "23cm"}, {2300.0, 2450.0, "13cm"}, {10000.0, 10500.0, "3cm"}
         }
         For i = 0 To rentang.GetLength(0) - 1
-            If nilainya >= CDbl(rentang(i, 0)) AndAlso nilainya <= CDbl(rentang(i, 1)) Then Return CStr(rentang(i, 2))
+            If mhz >= CDbl(rentang(i, 0)) AndAlso mhz <= CDbl(rentang(i, 1)) Then Return CStr(rentang(i, 2))
         Next
         Return ""
     End Function
@@ -2722,8 +2715,8 @@ Public Class Form1
         lblLcdFreq.Height = 36
         lcdBox.Controls.Add(lblLcdFreq)
 
-        Dim lblMhzT As New Label() With {.Text = "MHz", .Font = New Font("Segoe UI", 8), .ForeColor = warnaTombolHover, .AutoSize = True, .Left = 178, .Top = 16}
-        lcdBox.Controls.Add(lblMhzT)
+        Dim lblMhz As New Label() With {.Text = "MHz", .Font = New Font("Segoe UI", 8), .ForeColor = warnaTombolHover, .AutoSize = True, .Left = 178, .Top = 16}
+        lcdBox.Controls.Add(lblMhz)
 
         ' Kotak mode "TFT" (background terang seperti screen display radio)
         lblLcdMode.Text = "---"
@@ -2742,19 +2735,19 @@ Public Class Form1
         btnRadioSetting.Text = "⚙"
         btnRadioSetting.Width = 34
         btnRadioSetting.Height = 30
-        btnRadioSetting.Left = LEBAR_AWAL - 12 - 34
+        btnRadioSetting.Left = LEBAR_AWAL - 12 - btnRadioSetting.Width
         btnRadioSetting.Top = 8
         btnRadioSetting.Anchor = AnchorStyles.Top Or AnchorStyles.Right
         btnRadioSetting.TabStop = False
         GayaTombol(btnRadioSetting)
         panel.Controls.Add(btnRadioSetting)
         AddHandler btnRadioSetting.Click, Sub() BukaPengaturanRadio()
-        tipSuffix.SetToolTip(btnRadioSetting, "Pengaturan radio: jenis radio, COM port, baud rate")
+        tip.SetToolTip(btnRadioSetting, "Pengaturan radio: jenis radio, COM port, baud rate")
 
         btnRadio.Text = "🔌 Hubungkan Radio"
         btnRadio.Width = 160
         btnRadio.Height = 30
-        btnRadio.Left = btnRadioSetting.Left - 6 - 160
+        btnRadio.Left = btnRadioSetting.Left - 6 - btnRadio.Width
         btnRadio.Top = 8
         btnRadio.Anchor = AnchorStyles.Top Or AnchorStyles.Right
         btnRadio.TabStop = False
@@ -2936,7 +2929,7 @@ Public Class Form1
                 diagnosa &= infoTeknis
                 lblRadioStatus.Text = pengaturanRadio.PortName & ": " & statusRingkas
                 ' Diagnosa lengkap tampil di tooltip
-                tipSuffix.SetToolTip(lblRadioStatus, diagnosa)
+                tip.SetToolTip(lblRadioStatus, diagnosa)
                 ' Diagnosa hanya tampil di status bar saat berubah, supaya tidak berisik
                 If diagnosa <> diagnosaTerakhir Then
                     ' The status line changes only when the text differs, while the tooltip is
@@ -2950,7 +2943,7 @@ Public Class Form1
 
         ' Cleared when healthy or closed, so the same problem is reported again if it comes back.
         diagnosaTerakhir = ""
-        tipSuffix.SetToolTip(lblRadioStatus, lblRadioStatus.Text)
+        tip.SetToolTip(lblRadioStatus, lblRadioStatus.Text)
     End Sub
 
     ''' <summary>
@@ -3027,10 +3020,10 @@ Public Class Form1
             ' Only assigned when different, avoiding needless TextChanged events.
             If txtFreq.Text <> frekTeks Then txtFreq.Text = frekTeks
 
-            Dim bandDitunju As String = BandDariFrekuensi(hz)
+            Dim bandRadio As String = BandDariFrekuensi(hz)
             ' A frequency outside the known bands leaves the band as it is.
-            If bandDitunju <> "" AndAlso cboBand.Text <> bandDitunju AndAlso cboBand.Items.Contains(bandDitunju) Then
-                cboBand.SelectedItem = bandDitunju
+            If bandRadio <> "" AndAlso cboBand.Text <> bandRadio AndAlso cboBand.Items.Contains(bandRadio) Then
+                cboBand.SelectedItem = bandRadio
             End If
         Finally
             sedangIsiOtomatis = False
@@ -3182,8 +3175,8 @@ Public Class Form1
         Dim mhz As Long = hz \ 1000000
         ' `\` is integer division; the kHz and Hz groups are padded to three digits.
         Dim khz As Long = (hz \ 1000) Mod 1000
-        Dim rmd As Long = hz Mod 1000  ' 3 digit terakhir (Hz)
-        Return mhz.ToString & "." & khz.ToString("000") & "." & rmd.ToString("000")
+        Dim sisaHz As Long = hz Mod 1000  ' 3 digit terakhir (Hz)
+        Return mhz.ToString & "." & khz.ToString("000") & "." & sisaHz.ToString("000")
     End Function
 
     ''' <summary>
