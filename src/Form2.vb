@@ -263,7 +263,7 @@ Public Class Form2
         Try
             Dim jumlah As Integer = Await CallbookCsvIO.UpdateCallbookDariServerAsync()
             MuatDaftar()
-            MessageBox.Show(CStr(jumlah) & " entry berhasil diperbarui dari server.",
+            MessageBox.Show(jumlah & " entry berhasil diperbarui dari server.",
                             "Update Berhasil", MessageBoxButtons.OK, MessageBoxIcon.Information)
         Catch ex As Exception
             MessageBox.Show("Gagal update dari server: " & ex.Message & vbCrLf & vbCrLf &

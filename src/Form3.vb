@@ -133,7 +133,7 @@ Public Class Form3
         btnPilihGunakan.Font = New Font("Segoe UI", 10.0F, FontStyle.Bold)
         ' Left and Right anchoring stretches the button with the form. The 870 width is the 900
         ' client width minus 15 px margins on each side.
-        btnPilihGunakan.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right ' ANCHOR
+        btnPilihGunakan.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
         GayaTombol(btnPilihGunakan)
         btnPilihGunakan.BackColor = warnaAksen
         btnPilihGunakan.ForeColor = Color.White
@@ -148,7 +148,7 @@ Public Class Form3
             .Height = 340,
             .ForeColor = warnaAksen,
             .Font = New Font("Segoe UI", 9.0F, FontStyle.Bold),
-            .Anchor = AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left ' ANCHOR
+            .Anchor = AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left
         }
         Me.Controls.Add(grpInput)
 
@@ -219,7 +219,7 @@ Public Class Form3
         dgvKegiatan.Top = 62
         dgvKegiatan.Width = 595
         dgvKegiatan.Height = 340
-        dgvKegiatan.Anchor = AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right ' ANCHOR
+        dgvKegiatan.Anchor = AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right
         ' Read-only, full-row, single selection means `CurrentRow` always names one event, which
         ' both the selection handler and Pilih & Gunakan rely on.
         dgvKegiatan.ReadOnly = True
@@ -250,7 +250,7 @@ Public Class Form3
         lblJumlah.Top = 412
         lblJumlah.Width = 260
         lblJumlah.ForeColor = Color.Gray
-        lblJumlah.Anchor = AnchorStyles.Bottom Or AnchorStyles.Left ' ANCHOR
+        lblJumlah.Anchor = AnchorStyles.Bottom Or AnchorStyles.Left
         Me.Controls.Add(lblJumlah)
     End Sub
 
