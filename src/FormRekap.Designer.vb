@@ -10,8 +10,8 @@ Partial Class FormRekap
     Private txtLokal As New TextBox
 
     ' --- panel band / mode ---
-    Private lblBand As New FlowLayoutPanel
-    Private lblMode As New FlowLayoutPanel
+    Private pnlBand As New FlowLayoutPanel
+    Private pnlMode As New FlowLayoutPanel
 
     Private lblLokalInfo As New Label
 

@@ -161,17 +161,11 @@ Public Class FormRekap
 
         ' tombol cepat
         Dim bx As Integer = 806
-        Dim btn As Button
-        btn = New Button() : btn.Text = "Semua" : btn.Location = New Point(bx, 14) : btn.Size = New Size(58, 26)
-        Dim bSemua As Button = btn
-        btn = New Button() : btn.Text = "Hari ini" : btn.Location = New Point(bx + 62, 14) : btn.Size = New Size(62, 26)
-        Dim bHari As Button = btn
-        btn = New Button() : btn.Text = "7 hari" : btn.Location = New Point(bx, 44) : btn.Size = New Size(58, 26)
-        Dim b7 As Button = btn
-        btn = New Button() : btn.Text = "Bulan ini" : btn.Location = New Point(bx + 62, 44) : btn.Size = New Size(62, 26)
-        Dim bBulan As Button = btn
-        Dim rents As Button() = {bSemua, bHari, b7, bBulan}
-        For Each bq As Button In rents
+        Dim bSemua As New Button With {.Text = "Semua", .Location = New Point(bx, 14), .Size = New Size(58, 26)}
+        Dim bHari As New Button With {.Text = "Hari ini", .Location = New Point(bx + 62, 14), .Size = New Size(62, 26)}
+        Dim b7 As New Button With {.Text = "7 hari", .Location = New Point(bx, 44), .Size = New Size(58, 26)}
+        Dim bBulan As New Button With {.Text = "Bulan ini", .Location = New Point(bx + 62, 44), .Size = New Size(62, 26)}
+        For Each bq As Button In {bSemua, bHari, b7, bBulan}
             GayaTombol(bq, False)
             bq.Font = New Font("Segoe UI", 8.25!, FontStyle.Bold)
             bq.Anchor = AnchorStyles.Top Or AnchorStyles.Right
@@ -241,10 +235,10 @@ Public Class FormRekap
         y += 234
         Dim pBm As GroupBox = BuatPanel("Per band  /  per mode (QSO valid)", 12, y, 936, 62)
         pBm.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
-        lblBand.Location = New Point(10, 22) : lblBand.Size = New Size(455, 34)
-        lblMode.Location = New Point(470, 22) : lblMode.Size = New Size(455, 34)
-        lblMode.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
-        For Each f As FlowLayoutPanel In {lblBand, lblMode}
+        pnlBand.Location = New Point(10, 22) : pnlBand.Size = New Size(455, 34)
+        pnlMode.Location = New Point(470, 22) : pnlMode.Size = New Size(455, 34)
+        pnlMode.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
+        For Each f As FlowLayoutPanel In {pnlBand, pnlMode}
             f.WrapContents = False : f.AutoScroll = False : f.BackColor = Color.Transparent
             pBm.Controls.Add(f)
         Next
@@ -263,8 +257,8 @@ Public Class FormRekap
         Dim btnCsv As New Button With {.Text = "Ekspor CSV", .Size = New Size(100, 28)}
         Dim btnSalin As New Button With {.Text = "Salin Rekap", .Size = New Size(105, 28)}
         btnTutup.Location = New Point(868, y - 4)
-        btnCsv.Location = New Point(btnTutup.Left - 6 - 100, y - 4)
-        btnSalin.Location = New Point(btnCsv.Left - 6 - 105, y - 4)
+        btnCsv.Location = New Point(btnTutup.Left - 6 - btnCsv.Width, y - 4)
+        btnSalin.Location = New Point(btnCsv.Left - 6 - btnSalin.Width, y - 4)
         For Each bb As Button In New Button() {btnSalin, btnCsv, btnTutup}
             GayaTombol(bb, bb Is btnSalin)
             bb.Anchor = AnchorStyles.Top Or AnchorStyles.Right
@@ -476,32 +470,32 @@ Public Class FormRekap
 
         cboBand.Items.Clear() : cboBand.Items.Add("Semua band")
         For Each v As String In semua.Select(Function(q) q.Band) _
-                                     .Where(Function(v2) v2 <> "") _
+                                     .Where(Function(b) b <> "") _
                                      .Distinct(StringComparer.OrdinalIgnoreCase) _
-                                     .OrderBy(Function(v3) UrutBand(v3))
+                                     .OrderBy(Function(b) UrutBand(b))
             cboBand.Items.Add(v)
         Next
         cboBand.SelectedIndex = 0
 
         cboMode.Items.Clear() : cboMode.Items.Add("Semua mode")
         For Each v As String In semua.Select(Function(q) q.Mode) _
-                                     .Where(Function(v2) v2 <> "") _
+                                     .Where(Function(m) m <> "") _
                                      .Distinct(StringComparer.OrdinalIgnoreCase) _
-                                     .OrderBy(Function(v3) v3)
+                                     .OrderBy(Function(m) m)
             cboMode.Items.Add(v)
         Next
         cboMode.SelectedIndex = 0
 
-        Dim kotaII As String = ""
+        Dim kotaStasiun As String = ""
         Try
             ' The station's base call is tried first, then the operator's. The result is only a
             ' default and the user can overwrite it.
-            kotaII = GetKotaCallbook(CallDasar(stasiun))
-            If kotaII = "" Then kotaII = GetKotaCallbook(CallDasar(operatorCall))
+            kotaStasiun = GetKotaCallbook(CallDasar(stasiun))
+            If kotaStasiun = "" Then kotaStasiun = GetKotaCallbook(CallDasar(operatorCall))
         Catch
         End Try
         ' Normalised here so the box already shows the form that Hitung compares against.
-        txtLokal.Text = NormKota(kotaII)
+        txtLokal.Text = NormKota(kotaStasiun)
     End Sub
 
     Private Sub Rentang(jenis As String)
@@ -592,8 +586,7 @@ Public Class FormRekap
         SetAngka("unk", valid.Where(Function(q) q.Pfx <> "" AndAlso q.Kota = "").Count)
 
         For Each pr As String In {"YB", "YC", "YD", "YH"}
-            Dim pr2 = pr
-            SetAngka("p:" & pr2, valid.Where(Function(q) q.Pfx = pr2).Count)
+            SetAngka("p:" & pr, valid.Where(Function(q) q.Pfx = pr).Count)
         Next
         SetAngka("ucall", valid.Select(Function(q) q.Dasar).Distinct(StringComparer.OrdinalIgnoreCase).Count)
 
@@ -604,9 +597,9 @@ Public Class FormRekap
             SetAngka("ca:" & ca, valid.Where(Function(q) q.Pfx <> "" AndAlso q.Ca = caStr).Count)
         Next
 
-        IsiChip(lblBand, "b:",
+        IsiChip(pnlBand, "b:",
                 valid.GroupBy(Function(q) q.Band, StringComparer.OrdinalIgnoreCase).OrderBy(Function(g) UrutBand(g.Key)))
-        IsiChip(lblMode, "m:",
+        IsiChip(pnlMode, "m:",
                 valid.GroupBy(Function(q) q.Mode).OrderByDescending(Function(g) g.Count))
 
         lblLokalInfo.Text = If(lokalN <> "",
