@@ -84,18 +84,18 @@ Public Module KartuQsl
 
     ' logo Orari - opsional
     Private Function LogoOrari() As Image
-        Dim dirs As String = Application.StartupPath
+        Dim folder As String = Application.StartupPath
         ' Searches the startup folder and up to three parent folders, stopping early at the drive
         ' root; the first name found in list order wins.
         For naik As Integer = 0 To 3
-            If String.IsNullOrEmpty(dirs) Then Exit For
+            If String.IsNullOrEmpty(folder) Then Exit For
             For Each nama As String In {"orari.png", "orari.png.png", "orari.jpg", "orari.gif", "orari.bmp"}
-                Dim f As String = Path.Combine(dirs, nama)
+                Dim f As String = Path.Combine(folder, nama)
                 If File.Exists(f) Then Return MuatGambar(f)
             Next
-            Dim induk As DirectoryInfo = Directory.GetParent(dirs)
+            Dim induk As DirectoryInfo = Directory.GetParent(folder)
             If induk Is Nothing Then Exit For
-            dirs = induk.FullName
+            folder = induk.FullName
         Next
         Return Nothing
     End Function
@@ -237,10 +237,10 @@ Public Module KartuQsl
         Dim acak As New Random(27)
         ' Each entry is centre x, centre y and size of one cloud, built from 14 soft ellipses. The
         ' constant seed above makes the clouds identical on every card.
-        Dim biji As Integer()() = { _
+        Dim awan As Integer()() = { _
             New Integer() {150, 110, 300}, New Integer() {560, 70, 240}, New Integer() {900, 160, 330}, _
             New Integer() {1250, 90, 260}, New Integer() {320, 260, 220}, New Integer() {1120, 300, 250}}
-        For Each b As Integer() In biji
+        For Each b As Integer() In awan
             For utas As Integer = 0 To 13
                 Dim d As Single = CSng(b(2) * (0.35 + acak.NextDouble() * 0.4))
                 Dim t As Single = d * CSng(0.45 + acak.NextDouble() * 0.2)
@@ -326,15 +326,15 @@ Public Module KartuQsl
         Dim lk As Image = MuatGambar(PathLogoKanan())
         ' Right edge of the title area when no right logo is present; with a logo it becomes 10 px
         ' left of the logo.
-        Dim atas As Single = 1470
+        Dim kanan As Single = 1470
         If lk IsNot Nothing Then
             Dim r As RectangleF = PasKotak(lk, New RectangleF(1160, 24, 310, 340))
-            g.DrawImage(lk, r) : atas = r.Left - 10
+            g.DrawImage(lk, r) : kanan = r.Left - 10
         End If
 
         ' lebar area untuk judul & callsign
         Dim kiri As Single = If(op IsNot Nothing OrElse s.Logo1 <> "", 440, 40)
-        Dim lebarArea As Single = Math.Max(400, atas - kiri)
+        Dim lebarArea As Single = Math.Max(400, kanan - kiri)
         Dim tengahX As Single = kiri + lebarArea / 2.0F
 
         ' judul ganda, lalu callsign besar
@@ -406,7 +406,7 @@ Public Module KartuQsl
                 Dim puncak As New List(Of PointF), dasar As New List(Of PointF)
                 For i As Integer = 0 To 60
                     Dim t As Single = i / 60.0F
-                    Dim x As Single = If(arah < 0, t * 520, 1500 - t * 520)
+                    Dim x As Single = If(arah < 0, t * 520, LEBAR - t * 520)
                     Dim dy As Single = kaki(x)
                     Dim tinggiM As Single = CSng(m * Math.Pow(1 - t, 1.3F))
                     Dim meter As Single = CSng(Math.Sin(t * Math.PI * 1.4) * 22 * (1 - t))
@@ -516,7 +516,7 @@ Public Module KartuQsl
             Dim ts As String = "QSL by SYRENIX Logger"
             Dim uk As SizeF = g.MeasureString(ts, fw)
             ' Placed 14 px from the right edge and 6 px from the bottom of the card.
-            g.DrawString(ts, fw, sik, 1500 - uk.Width - 14, 1060 - uk.Height - 6)
+            g.DrawString(ts, fw, sik, LEBAR - uk.Width - 14, TINGGI - uk.Height - 6)
         End Using
     End Sub
 
@@ -532,14 +532,15 @@ Public Module KartuQsl
         Dim total As Single = bobot.Sum()
 
         Using gp As GraphicsPath = KotakBulat(r, 14)
-            Using isi2 As New SolidBrush(Color.FromArgb(235, 245, 252))
-                g.FillPath(isi2, gp)
+            Using latarTabel As New SolidBrush(Color.FromArgb(235, 245, 252))
+                g.FillPath(latarTabel, gp)
             End Using
         End Using
 
         Dim tinggiLabel As Single = 38
-        ' atas holds the running left edge of the current column, starting 6 px inside the table.
-        Dim atas As Single = r.X + 6
+        ' kiriKolom holds the running left edge of the current column, starting 6 px inside the
+        ' table.
+        Dim kiriKolom As Single = r.X + 6
         Dim lebarRuang As Single = r.Width - 12
         Using fLabel As New Font(FSans, 19, FontStyle.Bold, GraphicsUnit.Pixel),
                 fIsi As New Font(FSans, 31, FontStyle.Bold, GraphicsUnit.Pixel),
@@ -548,7 +549,7 @@ Public Module KartuQsl
                 ' Column widths are proportional to bobot over 1032 px of usable width (total
                 ' weight 7.45); DATE gets 1032 * 1.35 / 7.45 ≈ 187 px.
                 Dim w As Single = lebarRuang * bobot(i) / total
-                Dim kotakLabel As New RectangleF(atas + 2, r.Y + 6, w - 4, tinggiLabel)
+                Dim kotakLabel As New RectangleF(kiriKolom + 2, r.Y + 6, w - 4, tinggiLabel)
                 Using gl As GraphicsPath = KotakBulat(kotakLabel, 6)
                     Using sl As New LinearGradientBrush(kotakLabel, Color.FromArgb(40, 110, 200), Color.FromArgb(22, 72, 160), 90.0F)
                         g.FillPath(sl, gl)
@@ -558,7 +559,7 @@ Public Module KartuQsl
 
                 ' Value cells reach to 6 px above the table bottom; for a 110 px table that is 110
                 ' - 6 - 38 - 4 - 6 = 56 px high.
-                Dim kotakIsi As New RectangleF(atas + 2, kotakLabel.Bottom + 4, w - 4, r.Bottom - kotakLabel.Bottom - 10)
+                Dim kotakIsi As New RectangleF(kiriKolom + 2, kotakLabel.Bottom + 4, w - 4, r.Bottom - kotakLabel.Bottom - 10)
                 Using gi As GraphicsPath = KotakBulat(kotakIsi, 6)
                     g.FillPath(Brushes.White, gi)
                     Using tIsi As New Pen(Color.FromArgb(150, 175, 210), 1.5F)
@@ -567,7 +568,7 @@ Public Module KartuQsl
                 End Using
                 TulisPasTengah(g, isi(i), fIsi, Color.FromArgb(20, 25, 35), kotakIsi)
 
-                atas += w
+                kiriKolom += w
             Next
         End Using
 
@@ -717,9 +718,6 @@ Public Module KartuQsl
             Select Case c
                 Case """"c : sb.Append("\""")
                 Case "\"c : sb.Append("\\")
-                Case "<"c : sb.Append("<")
-                Case ">"c : sb.Append(">")
-                Case "&"c : sb.Append("&")
                 Case Else
                     If Char.IsControl(c) Then sb.Append(" ") Else sb.Append(c)
             End Select
