@@ -218,7 +218,7 @@ Public Module PetaGeo
                 End Using
             End Using
             Dim idx As Integer = 0
-            Dim Tv = Function() As Long
+            Dim bacaVarint = Function() As Long
                          Dim nilai As Long = 0, shift As Integer = 0
                          Do
                              Dim t As Byte = bin(idx) : idx += 1
@@ -230,15 +230,15 @@ Public Module PetaGeo
                          Loop
                          Return nilai
                      End Function
-            Dim dz = Function(v As Long) As Integer
+            Dim zigzag = Function(v As Long) As Integer
                          ' Zigzag decoding: 0 → 0, 1 → -1, 2 → 1, 3 → -2.
                          Return If((v And 1) = 0, CInt(v >> 1), CInt(-((v + 1) >> 1)))
                      End Function
-            Dim jumlah As Integer = CInt(Tv())
+            Dim jumlah As Integer = CInt(bacaVarint())
             For k As Integer = 1 To jumlah
                 Dim d As New Daratan
                 d.Kelas = bin(idx) : idx += 1
-                Dim n As Integer = CInt(Tv())
+                Dim n As Integer = CInt(bacaVarint())
                 ' With n = 0 the arrays are empty and the bounding box stays at 999/-999.
                 ReDim d.X(n - 1), d.Y(n - 1)
                 Dim px As Integer = 0, py As Integer = 0
@@ -246,7 +246,7 @@ Public Module PetaGeo
                 For i As Integer = 0 To n - 1
                     ' Deltas accumulate from zero, so the first point is absolute and the X and Y
                     ' reads must stay in this order.
-                    px += dz(Tv()) : py += dz(Tv())
+                    px += zigzag(bacaVarint()) : py += zigzag(bacaVarint())
                     ' Y is stored already Mercator-projected, so the bounding box below is in
                     ' projected units.
                     d.X(i) = px / 100.0 : d.Y(i) = Merc(py / 100.0)
@@ -264,7 +264,7 @@ Public Module PetaGeo
 
 #Region "Konversi tabel log -> titik peta"
 
-    Private Function K(r As DataRow, kolom As String) As String
+    Private Function Teks(r As DataRow, kolom As String) As String
         If r Is Nothing OrElse Not r.Table.Columns.Contains(kolom) OrElse r.IsNull(kolom) Then Return ""
         Return Convert.ToString(r(kolom)).Trim()
     End Function
@@ -280,11 +280,11 @@ Public Module PetaGeo
                 Return ts.Hours.ToString("00") & ts.Minutes.ToString("00") & ts.Seconds.ToString("00")
             End If
         End If
-        Dim s = System.Text.RegularExpressions.Regex.Replace(K(r, kolom), "[^0-9]", "")
+        Dim s = System.Text.RegularExpressions.Regex.Replace(Teks(r, kolom), "[^0-9]", "")
         Dim tgl As Date
         ' When a date column yields fewer than 8 digits, the text is parsed with the current
         ' culture instead.
-        If panjang = 8 AndAlso s.Length < 8 AndAlso Date.TryParse(K(r, kolom), tgl) Then Return tgl.ToString("yyyyMMdd")
+        If panjang = 8 AndAlso s.Length < 8 AndAlso Date.TryParse(Teks(r, kolom), tgl) Then Return tgl.ToString("yyyyMMdd")
         If s.Length > panjang Then s = s.Substring(0, panjang)
         Return s
     End Function
@@ -298,21 +298,21 @@ Public Module PetaGeo
         Dim cache As New Dictionary(Of String, DataRow)(StringComparer.OrdinalIgnoreCase)
         For Each r As DataRow In dt.Rows
             Dim q As New QsoPeta()
-            q.Callsign = K(r, "Callsign").ToUpper()
+            q.Callsign = Teks(r, "Callsign").ToUpper()
             If q.Callsign = "" Then Continue For
             q.Tanggal = Angka(r, "TanggalUTC", 8)
             ' Short times are padded on the right, so "1230" becomes "123000".
             q.Jam = Angka(r, "WaktuUTC", 6).PadRight(6, "0"c)
-            q.Band = K(r, "Band").ToUpper() : q.Mode = K(r, "Mode").ToUpper() : q.Freq = K(r, "Freq")
-            q.Nama = K(r, "Nama") : q.Kota = K(r, "Kota") : q.Provinsi = K(r, "Provinsi") : q.Grid = K(r, "Grid").ToUpper()
+            q.Band = Teks(r, "Band").ToUpper() : q.Mode = Teks(r, "Mode").ToUpper() : q.Freq = Teks(r, "Freq")
+            q.Nama = Teks(r, "Nama") : q.Kota = Teks(r, "Kota") : q.Provinsi = Teks(r, "Provinsi") : q.Grid = Teks(r, "Grid").ToUpper()
 
             ' The callbook is consulted only when a field is empty, and logged values always win
             ' over callbook values.
             If (q.Kota = "" OrElse q.Provinsi = "" OrElse q.Grid = "") AndAlso cariCallbook IsNot Nothing Then
                 Dim cb = CariCb(cache, cariCallbook, q.Callsign)
-                If q.Kota = "" Then q.Kota = K(cb, "Kota")
-                If q.Provinsi = "" Then q.Provinsi = K(cb, "Provinsi")
-                If q.Grid = "" Then q.Grid = K(cb, "Grid").ToUpper()
+                If q.Kota = "" Then q.Kota = Teks(cb, "Kota")
+                If q.Provinsi = "" Then q.Provinsi = Teks(cb, "Provinsi")
+                If q.Grid = "" Then q.Grid = Teks(cb, "Grid").ToUpper()
             End If
             hasil.Add(q)
         Next
@@ -328,7 +328,7 @@ Public Module PetaGeo
         ' The station call is tried before the operator call, and a callbook grid is accepted only
         ' if it parses.
         For Each c In New String() {stasiun, operatorCall}
-            Dim g = K(CariCb(cache, cariCallbook, c), "Grid").ToUpper()
+            Dim g = Teks(CariCb(cache, cariCallbook, c), "Grid").ToUpper()
             If GridKeLL(g, la, lo) Then Return g
         Next
         Return ""
