@@ -117,17 +117,17 @@ Public Class PetaKanvas : Inherits Control
             PasKotak(94, 141.5, -11.5, 6.5, lebar, tinggi) : Return
         End If
         ' The box starts at the home station so home is always inside the fitted view.
-        Dim bbar = HomeLon, bttm = HomeLon, bsel = HomeLat, butr = HomeLat
+        Dim barat = HomeLon, timur = HomeLon, selatan = HomeLat, utara = HomeLat
         For Each it In Items
-            bbar = Math.Min(bbar, it.Lon) : bttm = Math.Max(bttm, it.Lon)
-            bsel = Math.Min(bsel, it.Lat) : butr = Math.Max(butr, it.Lat)
+            barat = Math.Min(barat, it.Lon) : timur = Math.Max(timur, it.Lon)
+            selatan = Math.Min(selatan, it.Lat) : utara = Math.Max(utara, it.Lat)
         Next
-        Dim padX = Math.Max(1.5, (bttm - bbar) * 0.15)
-        Dim padY = Math.Max(1.0, (butr - bsel) * 0.25)
+        Dim padX = Math.Max(1.5, (timur - barat) * 0.15)
+        Dim padY = Math.Max(1.0, (utara - selatan) * 0.25)
         ' The north edge gets 2.2× the padding. Both edges are kept within -72..78 because
         ' Mercator y grows without bound toward the poles. For contacts at lat -8..2: padY is 2.5,
         ' so the box runs from -10.5 to 7.5.
-        PasKotak(bbar - padX, bttm + padX, Math.Max(-72, bsel - padY), Math.Min(78, butr + padY * 2.2), lebar, tinggi)
+        PasKotak(barat - padX, timur + padX, Math.Max(-72, selatan - padY), Math.Min(78, utara + padY * 2.2), lebar, tinggi)
     End Sub
 #End Region
 
@@ -223,17 +223,17 @@ Public Class PetaKanvas : Inherits Control
 #Region "Animasi"
     ''' <summary>Animasi replay: QSO muncul satu per satu diurutkan waktu.</summary>
     Public Sub Replay()
-        Dim sema = Items.OrderBy(Function(i) i.Waktu).ToList()
+        Dim urut = Items.OrderBy(Function(i) i.Waktu).ToList()
         Dim waktuKini = Sekarang
         ' The stagger spreads the replay over about 14 s, clamped to 90–450 ms per QSO. For
         ' example, 50 QSOs gives 280 ms, 10 gives 450, and 200 gives 90.
-        Dim jeda = Math.Max(90, Math.Min(450, 14000 / Math.Max(1, sema.Count)))
-        For i = 0 To sema.Count - 1
-            sema(i).Selesai = False : sema(i).AnimPuncak = False
-            sema(i).AnimMulai = waktuKini + 300 + i * jeda
+        Dim jeda = Math.Max(90, Math.Min(450, 14000 / Math.Max(1, urut.Count)))
+        For i = 0 To urut.Count - 1
+            urut(i).Selesai = False : urut(i).AnimPuncak = False
+            urut(i).AnimMulai = waktuKini + 300 + i * jeda
             ' Longer paths animate more slowly. A 6,000 km contact takes 1,600 ms, and 10,800 km
             ' or more is capped at 2,000 ms.
-            sema(i).AnimLama = 1100 + Math.Min(900, sema(i).Km / 12)
+            urut(i).AnimLama = 1100 + Math.Min(900, urut(i).Km / 12)
         Next
         dipilih = Nothing : timerAnim.Start() : Invalidate()
     End Sub
@@ -350,9 +350,9 @@ Public Class PetaKanvas : Inherits Control
                         ' This builds the 4-character Maidenhead square for the 2° × 1° cell. For
                         ' lon 106, lat -7: l6 = 286 gives field letter O, and (83)/10 gives I. The
                         ' digits are floor(6/2) = 3 and 83 mod 10 = 3, so the label is OI33.
-                        Dim dt = Convert.ToChar(65 + CInt(Math.Floor(l6 / 20))) & Convert.ToChar(65 + CInt(Math.Floor((la + 90) / 10))) &
+                        Dim labelGrid = Convert.ToChar(65 + CInt(Math.Floor(l6 / 20))) & Convert.ToChar(65 + CInt(Math.Floor((la + 90) / 10))) &
                                  CInt(Math.Floor((l6 Mod 20) / 2)).ToString() & CInt(Math.Floor((la + 90) Mod 10)).ToString()
-                        Dim p = KePx(la + 1, lo) : g.DrawString(dt, fMonoKecil, br, p.X + 3, p.Y + 2)
+                        Dim p = KePx(la + 1, lo) : g.DrawString(labelGrid, fMonoKecil, br, p.X + 3, p.Y + 2)
                     Next
                 Next
             End Using
@@ -372,7 +372,7 @@ Public Class PetaKanvas : Inherits Control
             ' restored.
             Using reg As New Region(New RectangleF(-10, -10, lebar + 20, tinggi + 20))
                 For Each geser In daftarGeser
-                    Dim pa = KePx(23.37, 93.06 + geser), pb = KePx(-39.14, 153.62 + geser)
+                    Dim pa = KePx(PetaGeo.RINCI_UTARA, PetaGeo.RINCI_BARAT + geser), pb = KePx(PetaGeo.RINCI_SELATAN, PetaGeo.RINCI_TIMUR + geser)
                     reg.Exclude(New RectangleF(pa.X, pa.Y, pb.X - pa.X, pb.Y - pa.Y))
                 Next
                 g.Clip = reg
@@ -502,7 +502,7 @@ Public Class PetaKanvas : Inherits Control
         ' Cincin & percik
         For Each c In If(untukGambar, New List(Of Cincin), daftarCincin)
             Dim p = Math.Min(1.0, (kini - c.T0) / 900), px = KePx(c.Lat, c.Lon)
-            Dim r As Single = If(c.Kecil, CSng(3.0! + CDbl(p) * 14), CSng(4.0! + CDbl(p) * 34))
+            Dim r As Single = If(c.Kecil, CSng(3.0! + p * 14), CSng(4.0! + p * 34))
             Using pnCincin = New Pen(A(c.Warna, 1 - p), CSng(2.0! * (1.0! - p) + 0.5!)) : g.DrawEllipse(pnCincin, px.X - r, px.Y - r, r * 2, r * 2) : End Using
         Next
         For Each pr In If(untukGambar, New List(Of Percik), daftarPercik)
@@ -568,15 +568,15 @@ Public Class PetaKanvas : Inherits Control
 
     ''' <summary>Ringkasan angka: (QSO, DiPeta, Kota, Rekor(jarak), CsRekor).</summary>
     Public Function Ringkasan() As String()
-        Dim selesai = Items.Where(Function(i) Not i.Perkiraan).Count()
-        Dim perk = Items.Count - selesai
+        Dim pasti = Items.Where(Function(i) Not i.Perkiraan).Count()
+        Dim perkiraan = Items.Count - pasti
         ' Cities are compared uppercased, with a leading "KOTA " removed, so "Kota Bandung" and
         ' "BANDUNG" count once. A null Kota counts as blank and is dropped.
         Dim kota = Items.Select(Function(i) Regex.Replace((If(i.Kota, "")).ToUpper(), "^KOTA\s+", "").Trim()).Where(Function(s) s <> "").Distinct().Count()
         Dim rekor = Items.OrderByDescending(Function(i) i.Km).FirstOrDefault()
         ' Index 1 reads, for example, "40+5≈": exact positions plus approximate ones. Distances
         ' use the id-ID format, so 12345 becomes "12.345". Index 4 is not shown as a chip.
-        Return {Items.Count.ToString(), selesai.ToString() & If(perk > 0, "+" & perk & "≈", ""),
+        Return {Items.Count.ToString(), pasti.ToString() & If(perkiraan > 0, "+" & perkiraan & "≈", ""),
                 kota.ToString(), If(rekor Is Nothing, "0", rekor.Km.ToString("#,0", Globalization.CultureInfo.GetCultureInfo("id-ID"))),
                 If(rekor Is Nothing, "", rekor.Callsign)}
     End Function
