@@ -1,6 +1,4 @@
 Imports System.Drawing
-Imports System.Drawing.Imaging
-Imports System.Runtime.InteropServices
 Imports System.Text
 
 Public Module QrKode
@@ -170,18 +168,18 @@ Public Module QrKode
             Next
         Next
 
-        Dim bitAkhir As New List(Of Integer)
+        Dim kodewordAkhir As New List(Of Integer)
         Dim maksData As Integer = listData.Max(Function(x) x.Length)
         ' Data codewords are interleaved column by column; the shorter group-1 blocks are skipped
         ' in their last column.
         For i As Integer = 0 To maksData - 1
             For Each blok In listData
-                If i < blok.Length Then bitAkhir.Add(blok(i))
+                If i < blok.Length Then kodewordAkhir.Add(blok(i))
             Next
         Next
         ' All blocks have nEc ECC codewords, so these interleave without gaps after the data.
         For i As Integer = 0 To nEc - 1
-            For Each blok In listEc : bitAkhir.Add(blok(i)) : Next
+            For Each blok In listEc : kodewordAkhir.Add(blok(i)) : Next
         Next
 
         ' --- Tempelkan ke matriks ---
@@ -208,7 +206,7 @@ Public Module QrKode
                         ' Chebyshev ring from the finder centre: rings 0, 1 and 3 are dark, ring 2
                         ' is light, and ring 4 is the light separator, clipped at the edge.
                         Dim j As Integer = Math.Max(Math.Abs(dx), Math.Abs(dy))
-                        Tempel(x, y, If(j = 2 OrElse j = 4, 0, 1))
+                        Tempel(x, y, j <> 2 AndAlso j <> 4)
                     End If
                 Next
             Next
@@ -247,7 +245,7 @@ Public Module QrKode
 
         ' --- Sisipkan bit data (zigzag) ---
         Dim bitData As New List(Of Boolean)
-        For Each kw In bitAkhir
+        For Each kw In kodewordAkhir
             For i As Integer = 7 To 0 Step -1 : bitData.Add(((kw >> i) And 1) = 1) : Next
         Next
         Dim idx As Integer = 0
@@ -414,7 +412,7 @@ Public Module QrKode
 
 End Module
 
-''' <summary>Data sinyal yang akan dibagikan.</summary>
+''' <summary>Satu QSO yang dikirim ke QSLku lewat kode QR.</summary>
 Public Class QsoKirim
     Public KeCall As String = ""
     Public Tanggal As String = ""
