@@ -531,14 +531,14 @@ Public Class RadioCat
 
     Private Sub AmbilFrameCiv(hasil As List(Of Byte()))
         Do
-            Dim ujung As Integer = -1
+            Dim awal As Integer = -1
             For i = 0 To buffer.Count - 2
                 If buffer(i) = &HFE AndAlso buffer(i + 1) = &HFE Then
-                    ujung = i
+                    awal = i
                     Exit For
                 End If
             Next
-            If ujung < 0 Then
+            If awal < 0 Then
                 ' Sisa terakhir boleh saja FE yang separuh/belum lengkap;
                 ' byte yang lebih dulu hanya sampah dan tidak boleh dibiarkan
                 ' tumbuh tanpa batas jika frame sebelumnya rusak.
@@ -549,7 +549,7 @@ Public Class RadioCat
                 End If
                 Return
             End If
-            If ujung > 0 Then buffer.RemoveRange(0, ujung)
+            If awal > 0 Then buffer.RemoveRange(0, awal)
 
             Dim isi As Integer = 0
             ' Skips any run of FE bytes, so a preamble of more than two FE still leaves isi at the
@@ -588,16 +588,16 @@ Public Class RadioCat
         If tujuan <> alamatPc AndAlso tujuan <> 0 Then Return
         TerakhirRespon = Date.Now        ' balasan frekuensi/mode terdeteksi
 
-        Dim data = f.Length - 3 ' panjang data
+        Dim panjangData = f.Length - 3
         Select Case perintah
             Case 0, 3
-                If data >= 4 Then
+                If panjangData >= 4 Then
                     ' At most five BCD bytes are read; four are the minimum accepted.
-                    Dim hz = DariBcd(f, 3, Math.Min(data, 5))
+                    Dim hz = DariBcd(f, 3, Math.Min(panjangData, 5))
                     If hz > 0 Then RaiseEvent FrekuensiDiterima(hz)
                 End If
             Case 1, 4
-                If data >= 1 Then RaiseEvent ModeDiterima(f(3))
+                If panjangData >= 1 Then RaiseEvent ModeDiterima(f(3))
         End Select
     End Sub
 
