@@ -45,17 +45,17 @@ Partial Module CallsignLookup
             End If
 
             If data.ContainsKey("data") Then
-                Dim conData = TryCast(data("data"), Dictionary(Of String, Object))
-                If conData IsNot Nothing Then
-                    hasil.Nama = AmbilString(conData, "nama")
-                    hasil.Provinsi = AmbilString(conData, "provinsi")
-                    hasil.Callsign = AmbilString(conData, "callsign")
-                    hasil.Tingkat = AmbilString(conData, "tingkat")
-                    hasil.Status = AmbilString(conData, "status")
-                    hasil.MasaBerlaku = AmbilString(conData, "masa_berlaku")
-                    hasil.Organisasi = AmbilString(conData, "organisasi")
-                    hasil.Kota = RapikanKota(AmbilString(conData, "kota"))
-                    hasil.Alamat = AmbilString(conData, "alamat")
+                Dim dataDict = TryCast(data("data"), Dictionary(Of String, Object))
+                If dataDict IsNot Nothing Then
+                    hasil.Nama = AmbilString(dataDict, "nama")
+                    hasil.Provinsi = AmbilString(dataDict, "provinsi")
+                    hasil.Callsign = AmbilString(dataDict, "callsign")
+                    hasil.Tingkat = AmbilString(dataDict, "tingkat")
+                    hasil.Status = AmbilString(dataDict, "status")
+                    hasil.MasaBerlaku = AmbilString(dataDict, "masa_berlaku")
+                    hasil.Organisasi = AmbilString(dataDict, "organisasi")
+                    hasil.Kota = RapikanKota(AmbilString(dataDict, "kota"))
+                    hasil.Alamat = AmbilString(dataDict, "alamat")
                 End If
             End If
 
