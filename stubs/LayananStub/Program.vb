@@ -134,11 +134,11 @@ Module Program
         Return d
     End Function
 
-    Private Function X(nama As String, nilai As String) As String
+    Private Function Elemen(nama As String, nilai As String) As String
         Return "<" & nama & ">" & System.Security.SecurityElement.Escape(If(nilai, "")) & "</" & nama & ">"
     End Function
 
-    Private Function E(nama As String, isiXml As String) As String
+    Private Function ElemenXml(nama As String, isiXml As String) As String
         Return "<" & nama & ">" & isiXml & "</" & nama & ">"
     End Function
 
@@ -152,19 +152,19 @@ Module Program
                 Dim isi As String
                 If p.ContainsKey("username") Then
                     Dim k = Masuk("qrz", p("username"), Nilai(p, "password"))
-                    isi = E("Session", If(k = "", X("Error", "Username/password incorrect"), X("Key", k)))
+                    isi = ElemenXml("Session", If(k = "", Elemen("Error", "Username/password incorrect"), Elemen("Key", k)))
                 ElseIf Not SesiSah("qrz", Nilai(p, "s")) Then
-                    isi = E("Session", X("Error", "Session Timeout"))
+                    isi = ElemenXml("Session", Elemen("Error", "Session Timeout"))
                 Else
                     Dim d = Cari(Nilai(p, "callsign"))
-                    Dim kunci = X("Key", p("s"))
+                    Dim kunci = Elemen("Key", p("s"))
                     If d Is Nothing Then
-                        isi = "<Session>" & X("Error", "Not found: " & Nilai(p, "callsign")) & kunci & "</Session>"
+                        isi = "<Session>" & Elemen("Error", "Not found: " & Nilai(p, "callsign")) & kunci & "</Session>"
                     Else
                         Dim nama = d("Nama").Split(" "c)
-                        isi = "<Callsign>" & X("call", d("Callsign")) & X("fname", String.Join(" ", nama.Take(nama.Length - 1))) &
-                              X("name", nama.Last()) & X("addr2", d("Kota")) & X("state", d("Provinsi")) &
-                              X("country", d("Negara")) & X("grid", d("Grid")) & "</Callsign><Session>" & kunci & "</Session>"
+                        isi = "<Callsign>" & Elemen("call", d("Callsign")) & Elemen("fname", String.Join(" ", nama.Take(nama.Length - 1))) &
+                              Elemen("name", nama.Last()) & Elemen("addr2", d("Kota")) & Elemen("state", d("Provinsi")) &
+                              Elemen("country", d("Negara")) & Elemen("grid", d("Grid")) & "</Callsign><Session>" & kunci & "</Session>"
                     End If
                 End If
                 Return "<?xml version=""1.0"" encoding=""utf-8""?><QRZDatabase version=""1.34"">" & isi & "</QRZDatabase>"
@@ -173,18 +173,18 @@ Module Program
                 Dim isi As String
                 If p.ContainsKey("u") Then
                     Dim k = Masuk("hamqth", p("u"), Nilai(p, "p"))
-                    isi = E("session", If(k = "", X("error", "Wrong user name or password"), X("session_id", k)))
+                    isi = ElemenXml("session", If(k = "", Elemen("error", "Wrong user name or password"), Elemen("session_id", k)))
                 ElseIf Not SesiSah("hamqth", Nilai(p, "id")) Then
-                    isi = E("session", X("error", "Session does not exist or expired"))
+                    isi = ElemenXml("session", Elemen("error", "Session does not exist or expired"))
                 Else
                     Dim d = Cari(Nilai(p, "callsign"))
                     If d Is Nothing Then
-                        isi = E("session", X("error", "Callsign not found"))
+                        isi = ElemenXml("session", Elemen("error", "Callsign not found"))
                     Else
-                        isi = "<search>" & X("callsign", d("Callsign").ToLower()) & X("nick", d("Nama").Split(" "c)(0)) &
-                              X("qth", d("Kota")) & X("country", d("Negara")) & X("adr_name", d("Nama")) &
-                              X("adr_city", d("Kota")) & X("us_state", If(d("Negara") = "United States", d("Provinsi"), "")) &
-                              X("grid", d("Grid")) & "</search>"
+                        isi = "<search>" & Elemen("callsign", d("Callsign").ToLower()) & Elemen("nick", d("Nama").Split(" "c)(0)) &
+                              Elemen("qth", d("Kota")) & Elemen("country", d("Negara")) & Elemen("adr_name", d("Nama")) &
+                              Elemen("adr_city", d("Kota")) & Elemen("us_state", If(d("Negara") = "United States", d("Provinsi"), "")) &
+                              Elemen("grid", d("Grid")) & "</search>"
                     End If
                 End If
                 Return "<?xml version=""1.0""?><HamQTH version=""2.7"">" & isi & "</HamQTH>"
@@ -202,11 +202,11 @@ Module Program
             Case "app.qsolog.example"
                 If jalan = "/api/callsign.php" Then
                     jenis = "application/json"
-                    Dim call_ = Nilai(p, "call")
-                    Dim d = Cari(call_)
+                    Dim callsign = Nilai(p, "call")
+                    Dim d = Cari(callsign)
                     If d Is Nothing OrElse d("Negara") <> "Indonesia" Then
                         Return json.Serialize(New Dictionary(Of String, Object) From {
-                            {"status", "success"}, {"found", False}, {"message", "Callsign " & call_.ToUpper() & " tidak ditemukan."}})
+                            {"status", "success"}, {"found", False}, {"message", "Callsign " & callsign.ToUpper() & " tidak ditemukan."}})
                     End If
                     Return json.Serialize(New Dictionary(Of String, Object) From {{"status", "success"}, {"found", True},
                         {"data", New Dictionary(Of String, Object) From {
