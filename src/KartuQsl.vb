@@ -264,10 +264,10 @@ Public Module KartuQsl
         Dim acak2 As New Random(5)
         ' Seeded with a constant, so the bushes also come out the same every time.
         For x As Integer = -20 To LEBAR + 20 Step 26
-            Dim ymu As Single = CSng(712 + Math.Sin(x * 0.011 + 2.1) * 30 + acak2.Next(0, 16))
+            Dim ySemak As Single = CSng(712 + Math.Sin(x * 0.011 + 2.1) * 30 + acak2.Next(0, 16))
             Dim r As Single = CSng(18 + acak2.NextDouble() * 22)
             Using sk As New SolidBrush(Color.FromArgb(255, 28 + acak2.Next(0, 25), 82 + acak2.Next(0, 40), 36 + acak2.Next(0, 20)))
-                g.FillEllipse(sk, x - r, ymu - r, r * 2, r * 2.1F)
+                g.FillEllipse(sk, x - r, ySemak - r, r * 2, r * 2.1F)
             End Using
         Next
 
@@ -312,11 +312,11 @@ Public Module KartuQsl
     Private Sub Kepala(g As Graphics, d As DataKartuQsl, s As SetelanKartuQsl)
         Dim mulaiTeks As Single = 34
         ' logo Orari (opsional)
-        Dim op As Image = LogoOrari()
-        If op IsNot Nothing Then
+        Dim logo As Image = LogoOrari()
+        If logo IsNot Nothing Then
             ' Text at the top left then starts 12 px right of the fitted logo.
-            Dim r As RectangleF = PasKotak(op, New RectangleF(28, 22, 190, 250))
-            g.DrawImage(op, r) : mulaiTeks = r.Right + 12
+            Dim r As RectangleF = PasKotak(logo, New RectangleF(28, 22, 190, 250))
+            g.DrawImage(logo, r) : mulaiTeks = r.Right + 12
         End If
 
         If s.Logo1 <> "" Then TeksGaris(g, s.Logo1, FBlack, FontStyle.Bold, 78, mulaiTeks, 64, MerahJudul, Color.White, 7, 330, False)
@@ -333,7 +333,7 @@ Public Module KartuQsl
         End If
 
         ' lebar area untuk judul & callsign
-        Dim kiri As Single = If(op IsNot Nothing OrElse s.Logo1 <> "", 440, 40)
+        Dim kiri As Single = If(logo IsNot Nothing OrElse s.Logo1 <> "", 440, 40)
         Dim lebarArea As Single = Math.Max(400, kanan - kiri)
         Dim tengahX As Single = kiri + lebarArea / 2.0F
 
@@ -409,8 +409,8 @@ Public Module KartuQsl
                     Dim x As Single = If(arah < 0, t * 520, LEBAR - t * 520)
                     Dim dy As Single = kaki(x)
                     Dim tinggiM As Single = CSng(m * Math.Pow(1 - t, 1.3F))
-                    Dim meter As Single = CSng(Math.Sin(t * Math.PI * 1.4) * 22 * (1 - t))
-                    puncak.Add(New PointF(x, dy - tinggiM - meter - 4))
+                    Dim gelombang As Single = CSng(Math.Sin(t * Math.PI * 1.4) * 22 * (1 - t))
+                    puncak.Add(New PointF(x, dy - tinggiM - gelombang - 4))
                     dasar.Add(New PointF(x, dy + 2))
                 Next
                 ' The lower edge is reversed so the points run along the top and back along the
